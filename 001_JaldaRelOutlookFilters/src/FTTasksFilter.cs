@@ -1,0 +1,63 @@
+using System;
+using System.Collections.Specialized;
+
+namespace JaldaRel.OutlookFilters
+{
+    public class FTTasksFilter : FTFilter
+    {
+        /// <summary>
+        /// With this overload, old-item exclusion stays false and the month count stays 0.
+        /// </summary>
+        public FTTasksFilter(bool excludePrivate, bool excludeCompleted, bool excludeCategories, StringCollection exludedCategories)
+            : base(excludePrivate, excludeCategories, exludedCategories)
+        {
+            ExcludeCompleted = excludeCompleted;
+        }
+
+        public FTTasksFilter(bool excludePrivate, bool excludeOldItems, int excludedOldItemsMonthsCount, bool excludeCategories,
+            StringCollection exludedCategories, bool excludeCompleted) 
+            : base(excludePrivate, excludeCategories, exludedCategories)
+        {
+            ExcludeOldItems = excludeOldItems;
+            ExcludedOldItemsMonthsCount = excludedOldItemsMonthsCount;
+            ExcludeCompleted = excludeCompleted;
+        }
+
+        public bool ExcludeCompleted { get; private set; }
+        public bool ExcludeOldItems { get; private set; }
+        public int ExcludedOldItemsMonthsCount { get; private set; }
+
+        public override string GetFilterHash()
+        {
+            return ConstructFilterHash(ConstructHashString());
+        }
+
+        /// <summary>
+        /// The fingerprint is built from the private, completed and category settings only. For
+        /// example, true, true, false gives "TrueTrueFalse".
+        /// </summary>
+        private string ConstructHashString()
+        {
+            string result = String.Empty;
+            try
+            {
+                // ExcludeOldItems and ExcludedOldItemsMonthsCount are not part of this text, so
+                // changing only those leaves the fingerprint the same.
+                result = ExcludePrivate.ToString() + ExcludeCompleted.ToString() + ExcludeCategories.ToString();
+                // Category names are appended only while category exclusion is on. Their order in
+                // the collection changes the fingerprint.
+                if (ExcludeCategories && ExcludedCategories.Count > 0)
+                {
+                    foreach (string v in ExcludedCategories)
+                    {
+                        result = result + v;
+                    }
+                }
+            }
+            catch
+            {
+            }
+            return result;
+        }
+    }
+}
