@@ -133,7 +133,8 @@ namespace JaldaRel.Database
                                         // The new row's ID is not read back here. The lookup
                                         // below, which runs while syncID is still negative, picks
                                         // it up.
-                                        sqliteCommand.CommandText = $"REPLACE INTO tblSync VALUES (NULL, '{leftStoreGUID}', '{rightStoreGUID}', 0, NULL)";
+                                        sqliteDataReader.Close();
+                                        sqliteCommand.CommandText = $"REPLACE INTO tblSync (ID, Guid1, Guid2, SyncType, LastSyncTime) VALUES (NULL, '{leftStoreGUID}', '{rightStoreGUID}', 0, NULL)";
                                         sqliteCommand.ExecuteNonQuery();
                                     }
                                 }
@@ -486,16 +487,13 @@ namespace JaldaRel.Database
                                     if (getRightID)
                                     {
                                         sqliteCommand.CommandText = @"SELECT Guid2 FROM tblSync WHERE Guid1 = @id1";
-                                        // The Guid is bound as a parameter here, while other
-                                        // methods embed its string form in the SQL text. Matching
-                                        // depends on how the provider binds a Guid against the
-                                        // stored TEXT column.
-                                        sqliteCommand.Parameters.AddWithValue("@id1", guid);
+                                        // The Guid is bound in the string form that the TEXT column holds.
+                                        sqliteCommand.Parameters.AddWithValue("@id1", guid.ToString());
                                     }
                                     else
                                     {
                                         sqliteCommand.CommandText = @"SELECT Guid1 FROM tblSync WHERE Guid2 = @id2";
-                                        sqliteCommand.Parameters.AddWithValue("@id2", guid);
+                                        sqliteCommand.Parameters.AddWithValue("@id2", guid.ToString());
                                     }
                                     using (SQLiteDataReader sqliteDataReader = sqliteCommand.ExecuteReader())
                                     {
@@ -1236,9 +1234,8 @@ namespace JaldaRel.Database
                             }
                             else
                             {
-                                // New rows get an automatic ID from the NULL first value. The
-                                // values are positional, starting at the ID column.
-                                sqliteCommand.CommandText = @"REPLACE INTO tblStoreIDToPath VALUES(NULL, @storeid, @path)";
+                                // New rows get an automatic ID from the NULL first value.
+                                sqliteCommand.CommandText = @"REPLACE INTO tblStoreIDToPath (ID, PstID, PstPath) VALUES(NULL, @storeid, @path)";
                                 sqliteCommand.Parameters.Add(new SQLiteParameter("@storeid", storeID));
                                 sqliteCommand.Parameters.Add(new SQLiteParameter("@path", storePath));
                                 sqliteCommand.ExecuteNonQuery();
