@@ -1,5 +1,5 @@
 using System.ComponentModel;
-using JaldaRel.Helpers.Texts;
+using static JaldaRel.Helpers.Texts;
 
 namespace JaldaRel.Configurator
 {

@@ -1,4 +1,4 @@
-using JaldaRel.Helpers.Texts;
+using static JaldaRel.Helpers.Texts;
 using JaldaRel.Settings;
 using SafePSTMonitor.Common.SpbClient.Data;
 using System;

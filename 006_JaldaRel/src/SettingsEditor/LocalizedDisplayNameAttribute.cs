@@ -1,7 +1,7 @@
 namespace JaldaRel.SettingsEditor
 {
     using System.ComponentModel;
-    using Helpers.Texts;
+    using static Helpers.Texts;
 
     /// <summary>
     /// Display name resolved once from resources when the attribute is constructed, so the grid
