@@ -43,5 +43,22 @@ namespace SafePSTMonitor.Common.Data
         public int NewItems { get; set; }
         public int ModifiedItems { get; set; }
         public int DeletedItems { get; set; }
+
+        /// <summary>
+        /// Two reports with the same values are the same report.
+        /// </summary>
+        public override bool Equals(object obj)
+        {
+            LogReport other = obj as LogReport;
+            return other != null && other.ProfileName == ProfileName && other.ReportTime == ReportTime
+                && other.BackupStatus == BackupStatus && other.BackupSize == BackupSize && other.Duration == Duration
+                && other.FilesTotal == FilesTotal && other.NewItems == NewItems && other.ModifiedItems == ModifiedItems
+                && other.DeletedItems == DeletedItems;
+        }
+
+        public override int GetHashCode()
+        {
+            return ReportTime.GetHashCode() ^ (ProfileName ?? string.Empty).GetHashCode();
+        }
     }
 }

@@ -1,0 +1,10 @@
+namespace SafePSTMonitor.Common.Data.Enums
+{
+    public enum ServiceConnectionResult
+    {
+        AllowedNoActivation,
+        TrialExpired,
+        LicensesExceeded,
+        LicenseError
+    }
+}

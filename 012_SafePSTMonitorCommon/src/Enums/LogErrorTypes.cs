@@ -1,0 +1,9 @@
+namespace SafePSTMonitor.Common.Enums
+{
+    public enum LogErrorTypes
+    {
+        None,
+        Error,
+        Information
+    }
+}
