@@ -34,7 +34,7 @@ namespace DallaNor
             base.Dispose();
             if (_currentObj != null) {
                 ((IMAPIUtils)_currentObj).Cleanup();
-                Marshal.FinalReleaseComObject(_currentObj);
+                if (Marshal.IsComObject(_currentObj)) Marshal.FinalReleaseComObject(_currentObj);
                 _currentObj = default(MAPIUtils);
             }
         }

@@ -37,7 +37,7 @@ namespace DallaNor
             base.Dispose();
             if (_currentObj != null)
             {
-                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(_currentObj);
+                if (System.Runtime.InteropServices.Marshal.IsComObject(_currentObj)) System.Runtime.InteropServices.Marshal.FinalReleaseComObject(_currentObj);
                 _currentObj = null;
             }
         }

@@ -21,7 +21,7 @@ namespace DallaNor
             
             if (_currentObj != null)
             {
-                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(_currentObj);
+                if (System.Runtime.InteropServices.Marshal.IsComObject(_currentObj)) System.Runtime.InteropServices.Marshal.FinalReleaseComObject(_currentObj);
                 _currentObj = null;
             }
         }

@@ -62,7 +62,7 @@ namespace DallaNor
             if (_currentObj != null) {
                 try {
                 } finally {
-                    Marshal.FinalReleaseComObject(_currentObj);
+                    if (Marshal.IsComObject(_currentObj)) Marshal.FinalReleaseComObject(_currentObj);
                     _currentObj = default(IRDOSession);
                 }
             }

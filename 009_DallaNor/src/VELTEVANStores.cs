@@ -46,7 +46,7 @@ namespace DallaNor
         {
             base.Dispose();
             if (_currentObj != null) {
-                Marshal.FinalReleaseComObject(_currentObj);
+                if (Marshal.IsComObject(_currentObj)) Marshal.FinalReleaseComObject(_currentObj);
                 _currentObj = default(RDOStores);
             }
         }

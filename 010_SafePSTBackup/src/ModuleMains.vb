@@ -46,6 +46,10 @@ Module ModuleMains
         End Try
     End Sub
 
+    Public Sub ReleaseComObject(ByVal obj As Object)
+        ReleaseObj(obj)
+    End Sub
+
     Public Sub CallGarbageCollection(Optional ByVal flags As Integer = 0)
         'flags for future releases of .net framework
         Try

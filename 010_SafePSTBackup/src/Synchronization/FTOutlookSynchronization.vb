@@ -149,7 +149,7 @@ Partial Public Class FTOutlookSynchronization
 
                     ' Filters are reloaded from the settings folder for every store, so every
                     ' store sees the filter file as it is at that moment.
-                    FilterManager = New FolderFilterManager(PathHelper.GetSettingsFolder())
+                    FilterManager = New FolderFilterManager(GetSettingsFolder())
 
                     ' Filters are keyed by profile name, then by source store path. A user-defined
                     ' filter for this store replaces the global skip-folder setting; only without

@@ -1,0 +1,7 @@
+Namespace Global.JaldaRel.CustomUI
+
+    Public Class FTToolStripRenderer
+        Inherits ToolStripProfessionalRenderer
+    End Class
+
+End Namespace
