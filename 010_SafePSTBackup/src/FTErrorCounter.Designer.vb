@@ -159,7 +159,8 @@ Global.System.Configuration.SettingsProviderAttribute(GetType(SafePSTBackup.Sett
 
     <Global.System.Configuration.UserScopedSettingAttribute(), _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-     Global.System.Configuration.DefaultSettingValueAttribute("0")> _
+     Global.System.Configuration.DefaultSettingValueAttribute("0"), _
+     Global.System.Configuration.SettingsProviderAttribute(GetType(SafePSTBackup.Settings.FTErrorCounterProvider))> _
     Public Property DestinationRequiredSpace() As Integer
         Get
             Return CType(Me("DestinationRequiredSpace"), Integer)
