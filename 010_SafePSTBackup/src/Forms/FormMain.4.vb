@@ -193,7 +193,7 @@ Namespace Forms
         ''' </summary>
         Private Sub ThreadSynchronizationStarter()
             While BackupItemQueue.Count > 0
-                Me.InvokeEx(New Func(Of FormMain, FormMain)(Function(f) f))
+                Me.Invoke(New MethodInvoker(AddressOf StartNextSynchronization))
                 _syncNextProfile.WaitOne()
                 Thread.Sleep(3000)
             End While

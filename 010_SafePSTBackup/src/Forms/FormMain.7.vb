@@ -20,7 +20,6 @@ Namespace Forms
 
 #Region "      - Backup methods -"
 
-        Protected Friend WithEvents MainSynchronizer As FTMainSync
 
 #End Region
 
@@ -35,7 +34,7 @@ Namespace Forms
                                                  ByVal connType As ConnectionType, _
                                                  ByVal testResults As ConnectionTestResults, _
                                                  ByVal settings As JaldaRel.Settings.IFTSettings) _
-        Handles MainSynchronizer.SyncComplete
+        Handles _mainSynchronizer.SyncComplete
             Try
 
                 ' Cleared first, so a failure later in this handler does not leave the form marked

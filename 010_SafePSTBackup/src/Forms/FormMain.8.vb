@@ -27,23 +27,14 @@ Namespace Forms
 #Region "Declarations"
 
 #Region "Enums"
-        ' ReSharper disable UnusedMember.Global
-        Public Enum EnqueueProfileType
-            Undefined
-            StartAll
-            ExactProfile
-            AnyFirst
-        End Enum
-        ' ReSharper restore UnusedMember.Global
 
 #End Region
 
 #Region "Delegates"
         Private Delegate Sub SetTrayIconDelegate(ByRef icon As Icon)
         ' ReSharper disable UnusedMember.Global
-        Public Delegate Function OnActivationDelegate(ByVal httpLink As String) As String
+        Public Delegate Function OnActivationLinkDelegate(ByVal httpLink As String) As String
         ' ReSharper restore UnusedMember.Global
-        Private Delegate Sub UpdateSpbSettingsUiDelagate(ByVal profileName As List(Of String))
 #End Region
 
 #Region "Class Variables"
@@ -540,7 +531,7 @@ Namespace Forms
 
 #End Region
 
-        Private Sub StartSynchronization()
+        Private Sub StartNextSynchronization()
             'update interface
             Synchronizing = True
             UpdateUserInterface()
