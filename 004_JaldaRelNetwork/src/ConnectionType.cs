@@ -7,6 +7,8 @@ namespace JaldaRel.Network
     {
         Ethernet = 0,
         Wireless = 1,
-        Other = 2
+        Other = 2,
+        LAN = Ethernet,
+        WAN = Wireless
     }
 }

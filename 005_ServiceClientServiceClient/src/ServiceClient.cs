@@ -558,8 +558,11 @@ namespace ServiceClient.ServiceClient
 			binding.MaxConnections = 100;
 			binding.ListenBacklog = 100;
 			binding.ReceiveTimeout = TimeSpan.FromHours(20);
-			binding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(20);
-			binding.ReliableSession.Enabled = true;
+			if (binding.ReliableSession != null) // null under Mono, which has no reliable sessions
+			{
+				binding.ReliableSession.InactivityTimeout = TimeSpan.FromHours(20);
+				binding.ReliableSession.Enabled = true;
+			}
 			binding.SendTimeout = TimeSpan.FromSeconds(10);
 
 			pConnectionParams.Channel =

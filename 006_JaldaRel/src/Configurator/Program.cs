@@ -1,5 +1,6 @@
 using System.Windows.Forms;
 using Microsoft.VisualBasic.ApplicationServices;
+using JaldaRel.SettingsEditor;
 
 namespace JaldaRel.Configurator
 {

@@ -49,6 +49,19 @@ namespace JaldaRel.SettingsEditor
             }
         }
 
+        /// <summary>
+        /// Mono's DataGridView raises no RowsAdded for the rows data binding makes, and its cell
+        /// indexer inserts the new cell before the old one instead of replacing it. So under Mono
+        /// RowsAdded is run for all rows once they are bound, and the cells it swapped out are
+        /// taken out of the rows afterwards.
+        /// </summary>
+        public static void MonoRowsAdded(DataGridView dataGridView)
+        {
+            var swapped = dataGridView.Rows.Cast<DataGridViewRow>().SelectMany(x => new[] { x.Cells[1], x.Cells[2] }).ToList();
+            RowsAdded(dataGridView, new DataGridViewRowsAddedEventArgs(0, dataGridView.RowCount));
+            swapped.ForEach(x => x.OwningRow.Cells.Remove(x));
+        }
+
         public static void CellClick(DataGridView dataGridView,
               DataGridViewCellEventArgs e,
               FTSettings settings)
@@ -62,6 +75,8 @@ namespace JaldaRel.SettingsEditor
                     // Edit mode must start before EditingControl exists; opening the list at once
                     // lets one click choose a value.
                     dataGridView.BeginEdit(true);
+                    // Mono's combo box cell leaves its list at the first item, not at the cell's value.
+                    if (Type.GetType("Mono.Runtime") != null) ((ComboBox)dataGridView.EditingControl).SelectedItem = dgvCell.Value;
                     ((ComboBox)dataGridView.EditingControl).DroppedDown = true;
                     return;
                 }

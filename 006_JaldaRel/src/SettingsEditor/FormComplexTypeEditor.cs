@@ -36,6 +36,8 @@ namespace JaldaRel.SettingsEditor
         public FormComplexTypeEditor(FTSettings settings, T complexObject, T defaultComplexObject)
         {
             InitializeComponent();
+            // Mono's DataGridView raises no RowsAdded for rows made by data binding (see MonoRowsAdded).
+            if (Type.GetType("Mono.Runtime") != null) dgvParamList.DataBindingComplete += (s, e) => DataGridViewHelper.MonoRowsAdded(dgvParamList);
             this.settings = settings;
             this.complexObject = complexObject;
             this.defaultComplexObject = defaultComplexObject;

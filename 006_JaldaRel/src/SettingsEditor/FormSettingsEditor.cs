@@ -45,6 +45,8 @@ namespace JaldaRel.SettingsEditor
         public FormSettingsEditor()
         {
             InitializeComponent();
+            // Mono's DataGridView raises no RowsAdded for rows made by data binding (see MonoRowsAdded).
+            if (Type.GetType("Mono.Runtime") != null) dgvParamList.DataBindingComplete += (s, e) => DataGridViewHelper.MonoRowsAdded(dgvParamList);
             FillTexts();
             // Defaults are initialized here, before Shown can load any file, so the Default values
             // read in the Fill methods are available at that point.
@@ -113,7 +115,7 @@ namespace JaldaRel.SettingsEditor
         private string GetDefaultSettingsDir()
         {
             return Path.Combine(Path.Combine(Path.Combine(
-                Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "4Team"), ProductShortName),
+                Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "braveBex"), ProductShortName),
                 "Settings");
         }
 

@@ -221,6 +221,7 @@ Partial Public Class FormMain
         End If
         If Me.ProductLicensing.ActivationState() <> ActivationStatus.Activated Then
             'Not valid activation record
+            Me.NotActivated = True
             SetActivationError()
             Return False
         End If

@@ -260,7 +260,7 @@ Namespace Forms
         ''' reload re-reads the schedule into _backupSettings. clearBackupSettings empties the
         ''' backup queue and allows the space-exhausted notice to be shown again.
         ''' </summary>
-        Public Sub SetTimer(ByVal clearBackupSettings As Boolean, ByVal reload As Boolean)
+        Public Sub SetTimer(ByVal clearBackupSettings As Boolean, Optional ByVal reload As Boolean = False)
 
             Try
                 Me.InvokeEx(Function(f)
@@ -289,6 +289,14 @@ Namespace Forms
                 FTLog.Error(ex)
             End Try
         End Sub
+
+        ''' <summary>
+        ''' The settings whose schedule applies, picked anew from the current settings.
+        ''' </summary>
+        Private Function GetSchedule() As IFTSettings
+            _backupSettings = Nothing
+            Return BackupSettings
+        End Function
 
         Private Sub PathCheckerTick(ByVal sender As Object, ByVal e As EventArgs) Handles PathChecker.Tick
             Try

@@ -235,7 +235,7 @@ Partial Class FormMain
     ''' Starts as Nothing. Because the field is WithEvents, assigning a new client moves any
     ''' Handles-bound handlers to it and detaches them from the old one.
     ''' </summary>
-    Public WithEvents Client As SafePSTBackup.ServiceClient.ServiceClient.ServiceClient = Nothing
+    Public WithEvents Client As Global.ServiceClient.ServiceClient.ServiceClient = Nothing
 
     Public Logger As FTLogger = New FTLogger()
 
@@ -259,7 +259,7 @@ Partial Class FormMain
     Private _logFolder As String
 
     Private WithEvents _generalSettings As FTSettings
-    Private WithEvents _backupSettings As IFTSettings
+    Friend WithEvents _backupSettings As IFTSettings
 
     Private _formSettings As FormSettings
     Private _trayIcon As FTTrayIcon
@@ -283,6 +283,7 @@ Partial Class FormMain
     Private WithEvents _fileSynchronizer As Synchronization.FTFileSync
 
     Public IsBackupSuspended As Boolean = False
+    Friend DestinationSpaceExhaustedNotified As Boolean = False
     Private BackupSkippedOnSuspend As Boolean = False
 
     Protected Friend Synchronizing As Boolean = False

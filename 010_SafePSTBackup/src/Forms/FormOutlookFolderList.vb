@@ -130,7 +130,7 @@ Public Class FormOutlookFolderList
         End If
         FillTexts()
         ' This overrides the separator set in the designer; FullPath joins node texts with it.
-        TreeViewOutlookFolders.PathSeparator = Convert.ToString(ControlChars.Stx)
+        TreeViewOutlookFolders.PathSeparator = Convert.ToString(ChrW(2))
 
         Me.FilterManager = New FolderFilterManager(GetSettingsFolder())
         ' Handlers declared with Handles attach when the WithEvents field is assigned. Creating
@@ -209,7 +209,7 @@ Public Class FormOutlookFolderList
             Dim oSession As New RDOSession
 
             Dim passwordAlways As Boolean = True
-            passwordAlways = FormMain.Settings("PasswordMode").Value.Equals("AskAndStore")
+            passwordAlways = FormMain.BackupSettings.PasswordMode.ToString().Equals("AskAndStore")
 
             Dim LoginDialog As Boolean = False
 
@@ -239,7 +239,7 @@ Public Class FormOutlookFolderList
                 Else
                     Me.FolderFilters = New List(Of Folder)()
                     Me.ignoredStoreFolders = New List(Of Folder)()
-                    Me.ignoredStoreFolders = FTOutlookProvider.GetIgnoredFolders(CType(FormMain.Settings("SkipFolders").DefaultValue, System.Collections.Specialized.StringCollection), Store)
+                    Me.ignoredStoreFolders = FTOutlookProvider.GetIgnoredFolders(FormMain.BackupSettings.Default.SkipFolders, Store)
                     Me.IsDefaultFilter = True
 
                 End If
@@ -1100,7 +1100,7 @@ Public Class FormOutlookFolderList
 
     Private Sub ButtonHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonHelp.Click
         Try
-            My.Forms.FormMain.oLib4Team.ShowContextHelp("Options_Window.htm")
+            My.Forms.FormMain.ProductLicensing.ShowContextHelp("Options_Window.htm")
         Catch ex As Exception
             FTLog.Error(ex.Message)
         End Try

@@ -4,6 +4,7 @@ Imports System.Collections.Generic
 Imports System.Threading
 Imports System.Runtime.InteropServices
 Imports SafePSTBackup.Forms
+Imports FormMain = SafePSTBackup.Forms.FormMain
 Imports SafePSTBackup.Synchronization.Items
 Imports JaldaRel.Stats
 Imports JaldaRel.FileSystem

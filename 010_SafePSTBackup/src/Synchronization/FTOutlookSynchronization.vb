@@ -376,7 +376,7 @@ Partial Public Class FTOutlookSynchronization
 
                 ' A stop request is honoured only between stores, so the store in progress is
                 ' finished first.
-                If ScheduledActions.ActionPending = FTScheduledAction.StopProgram Then
+                If ScheduledActions.ActionPending = FTScheduledAction.ActionStop Then
                     Exit For
                 End If
 

@@ -45,6 +45,15 @@ Public Class SyncItem
 
     Private _backupRequestStatus As BackupRequestStatus
 
+    ''' <summary>
+    ''' The name of the queued profile.
+    ''' </summary>
+    Public ReadOnly Property ProfileName As String
+        Get
+            Return Profile.Name
+        End Get
+    End Property
+
     Public ReadOnly Property BackupRequestStatus As BackupRequestStatus
         Get
             Return _backupRequestStatus

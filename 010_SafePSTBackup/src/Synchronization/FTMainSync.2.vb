@@ -1,0 +1,115 @@
+Imports System.ComponentModel
+Imports JaldaRel.Database
+Imports JaldaRel.Helpers
+Imports JaldaRel.Log
+Imports JaldaRel.Settings
+Imports JaldaRel.Stats
+Imports JaldaRel.StoreProvider
+
+Namespace Synchronization
+Partial Public Class FTMainSync
+
+    ''' <summary>
+    ''' The running main form, taken on the thread that creates the synchronizer. The worker thread
+    ''' uses it as its FormMain, since Visual Basic's default form instances are per thread.
+    ''' </summary>
+    Private ReadOnly _mainForm As Forms.FormMain = My.Forms.FormMain
+
+    ''' <summary>
+    ''' The backup run: prepares the destination and loads the store pairs, searches the changed
+    ''' stores for new, modified and deleted items, applies them to the backup stores and closes
+    ''' the stores. The outcome is left in _syncStatus for RunWorkerCompleted.
+    ''' </summary>
+    Private Sub SyncBackgroundWorkerDoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs) Handles SyncBackgroundWorker.DoWork
+        My.Forms.m_FormMain = _mainForm
+        Try
+            _syncStatus = FTSyncStatus.SyncStarted
+            Try
+                FTStatistics.Reset()
+            Catch
+            End Try
+
+            PrepareSynchronization()
+            If _syncStatus <> FTSyncStatus.SyncStarted AndAlso _syncStatus <> FTSyncStatus.SyncStartedSlowConnection Then Exit Sub
+            If SyncBackgroundWorker.CancellationPending Then Exit Sub
+
+            FTLog.ConsecutiveErrCount = 0
+            Try
+                FTStatistics.SyncStart = _syncStart
+            Catch
+            End Try
+
+            If _syncBeRdoStores.Count = 0 AndAlso _syncErrors.Failed > 0 Then
+                _syncStatus = FTSyncStatus.SyncFailed
+                Exit Sub
+            End If
+
+            ' Stores whose files have not changed since the last complete run are not searched;
+            ' _syncBeRdoStores keeps them all for CloseOutlook.
+            Dim changedStores As New Dictionary(Of Guid, FTSyncBEStore)(_syncBeRdoStores)
+            RemoveUnchangedStores(changedStores)
+
+            If changedStores.Count > 0 Then
+                OutlookSync = New FTOutlookSynchronization(_syncErrors)
+                FTOutlookFoldersSync.SetCollections(NewItemsLeftCollection, NewItemsRightCollection, NewPairsCollection,
+                                                    ModifiedItemsLeftCollection, ModifiedItemsRightCollection,
+                                                    DeletesLeftCollection, DeletesRightCollection)
+                Dim syncID As Long = OutlookSync.Sync(1, changedStores, _syncStatus, _settings)
+                If SyncBackgroundWorker.CancellationPending Then Exit Sub
+                If _syncStatus <> FTSyncStatus.SyncStarted AndAlso _syncStatus <> FTSyncStatus.SyncStartedSlowConnection Then Exit Sub
+
+                AppChange = New FTApplySyncChanges(_settings, NewItemsLeftCollection, NewItemsRightCollection, NewPairsCollection,
+                                                   ModifiedItemsLeftCollection, ModifiedItemsRightCollection,
+                                                   DeletesLeftCollection, DeletesRightCollection)
+                AppChange.Apply(1, syncID, OutlookSync.ItemsCount, changedStores, _syncStatus)
+                _syncStatus = AppChange.SyncStatus
+                If SyncBackgroundWorker.CancellationPending Then Exit Sub
+            End If
+
+            If _syncErrors.Failed > 0 Then
+                _syncStatus = FTSyncStatus.SyncFailed
+            ElseIf _syncStatus = FTSyncStatus.SyncStarted Then
+                _syncStatus = FTSyncStatus.SyncComplete
+            ElseIf _syncStatus = FTSyncStatus.SyncStartedSlowConnection Then
+                _syncStatus = FTSyncStatus.SyncCompleteSlowConnection
+            End If
+
+        Catch ex As Exception
+            FTLog.Error(ex)
+            _syncStatus = FTSyncStatus.SyncFailed
+        Finally
+            e.Cancel = SyncBackgroundWorker.CancellationPending
+            _syncFinish = Date.Now
+            Try
+                FTStatistics.SyncFinish = _syncFinish
+            Catch
+            End Try
+
+            CloseOutlook()
+
+            If _syncStatus = FTSyncStatus.SyncComplete Or _syncStatus = FTSyncStatus.SyncCompleteSlowConnection Or _syncStatus = FTSyncStatus.NoFiles Or e.Cancel Then
+                FTDbProvider.SetSyncInformation(_syncInfoID, _scheduledSync, If(TypeOf _settings Is FTProfile, CType(_settings, FTProfile).Name, Nothing),
+                                                _historySync, _syncStart, _syncFinish, If(e.Cancel, FTSyncStatus.SyncStopped, _syncStatus))
+            End If
+
+            Dim syncDuration As TimeSpan = _syncFinish - _syncStart
+            FTLog.Information("-----------------------------------------------------------------")
+            If e.Cancel Then
+                FTLog.Information(String.Format(Texts.Errors.SyncEnded1, _syncFinish))
+                FTLog.Information(String.Format(Texts.Errors.SyncEnded2, syncDuration.ToString))
+            ElseIf _syncStatus <> FTSyncStatus.SyncComplete AndAlso _syncStatus <> FTSyncStatus.SyncCompleteSlowConnection AndAlso _syncStatus <> FTSyncStatus.NoFiles Then
+                FTLog.Information(String.Format(Texts.Errors.SyncEnded3, _syncFinish))
+            Else
+                FTLog.Information(String.Format(Texts.Errors.SyncEnded1, _syncFinish))
+                FTLog.Information(String.Format(Texts.Errors.SyncEnded4, syncDuration.ToString))
+            End If
+            FTLog.Information("-----------------------------------------------------------------")
+            Try
+                FTLog.Information(String.Format(Texts.Errors.Stats2.Replace("\t", vbTab), FTStatistics.Totals.TotalFoldersCount, FTStatistics.Totals.TotalItemsCount, FTStatistics.Totals.NewItemsCount, FTStatistics.Totals.ChangedItemsCount, FTStatistics.Totals.DeletedItemsCount, FTStatistics.Totals.ErrItemsCount, FTStatistics.GetFolderSyncSpeed(FTStatistics.Totals), FTStatistics.GetScannedItemsSpeed(FTStatistics.Totals), FTStatistics.Totals.TotalItemsFoundCount, FTStatistics.GetProcessedSyncSpeed(FTStatistics.Totals)))
+            Catch
+            End Try
+        End Try
+    End Sub
+
+End Class
+End Namespace
