@@ -687,7 +687,10 @@ Namespace Forms
             ' initial interval.
             NewsTimer.Stop()
             NewsTimer.Interval = 18000000
-            NewsDownloader.DownloadMetadata(url)
+            ' The registry value NewsUrl, where set, points the download elsewhere.
+            Dim newsUrl As Object = url
+            JaldaRel.Helpers.RegistryHelper.ReadRegistryValue(1, "Software\braveBex\" & ProductShortname, "NewsUrl", newsUrl)
+            NewsDownloader.DownloadMetadata(CStr(newsUrl))
             NewsTimer.Start()
         End Sub
 #End Region
