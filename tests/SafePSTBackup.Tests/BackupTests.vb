@@ -6,6 +6,9 @@ Imports Redemption
 Imports SafePSTBackup.Synchronization
 Imports SafePSTMonitor.Common.Data
 
+' The database, the log and the Outlook profile are one per process, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Backups of PSTs made by the Outlook stand-in's own command, run through FTMainSync as the program
 ''' starts them past the licence check.
