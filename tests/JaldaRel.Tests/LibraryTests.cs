@@ -11,9 +11,6 @@ using JaldaRel.Utils.SystemMonitor;
 using SafePSTMonitor.Common.Data;
 using Xunit;
 
-// The database and the log are one per process, so the tests run one at a time.
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
 namespace JaldaRel.Tests
 {
     public class FilterTests
