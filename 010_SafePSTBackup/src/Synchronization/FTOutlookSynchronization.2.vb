@@ -29,19 +29,23 @@ Partial Public Class FTOutlookSynchronization
         _newFolder = GetBackupFolder(sourceFolder, beStore.RightStore, swap)
         allowedFolderCopyList.Add(FTOutlookProvider.GetFolderPathNoRoot(sourceFolder))
 
+        CopyToBackupFolder(sourceFolder, swap, settings)
+    End Sub
+
+    ''' <summary>
+    ''' Copies the items of sourceFolder to _newFolder, its backup folder. With swap set, source and
+    ''' destination change places in the copy call; the store GUIDs and the sync ID stay in
+    ''' left/right order. With the indexing thread on, the folder is queued and copied later;
+    ''' otherwise it is copied before this returns.
+    ''' </summary>
+    Private Sub CopyToBackupFolder(ByVal sourceFolder As Redemption.RDOFolder, ByVal swap As Boolean, ByRef settings As IFTSettings)
         Dim mirrorSyncID = FTDbProvider.GetSyncID(_leftStoreGUID, _rightStoreGUID)
-        If Not swap Then
-            If My.Forms.FormMain.UseIndexingThread Then
-                _indexingWorker.AddToIndex(1, sourceFolder, _newFolder, mirrorSyncID, _leftStoreGUID, settings)
-            Else
-                FTOutlookFoldersSync.SyncOutlookFolders(1, sourceFolder, _newFolder, mirrorSyncID, _leftStoreGUID, settings)
-            End If
+        Dim fromFolder As Redemption.RDOFolder = If(swap, _newFolder, sourceFolder)
+        Dim toFolder As Redemption.RDOFolder = If(swap, sourceFolder, _newFolder)
+        If My.Forms.FormMain.UseIndexingThread Then
+            _indexingWorker.AddToIndex(1, fromFolder, toFolder, mirrorSyncID, _leftStoreGUID, settings)
         Else
-            If My.Forms.FormMain.UseIndexingThread Then
-                _indexingWorker.AddToIndex(1, _newFolder, sourceFolder, mirrorSyncID, _leftStoreGUID, settings)
-            Else
-                FTOutlookFoldersSync.SyncOutlookFolders(1, _newFolder, sourceFolder, mirrorSyncID, _leftStoreGUID, settings)
-            End If
+            FTOutlookFoldersSync.SyncOutlookFolders(1, fromFolder, toFolder, mirrorSyncID, _leftStoreGUID, settings)
         End If
     End Sub
 

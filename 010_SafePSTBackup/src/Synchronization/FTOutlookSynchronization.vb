@@ -585,26 +585,7 @@ Partial Public Class FTOutlookSynchronization
             End If
 
             If _newFolder IsNot Nothing Then
-                Dim mirrorSyncID = FTDbProvider.GetSyncID(_leftStoreGUID, _rightStoreGUID)
-
-                ' With swap set, source and destination change places in the copy call. The store
-                ' GUIDs and the sync ID stay in left/right order.
-                If Not swap Then
-
-                    ' With the indexing thread on, the folder is queued and copied later.
-                    ' Otherwise it is copied inline before this method returns.
-                    If My.Forms.FormMain.UseIndexingThread Then
-                        _indexingWorker.AddToIndex(1, sourceFolder, _newFolder, mirrorSyncID, _leftStoreGUID, settings)
-                    Else
-                        FTOutlookFoldersSync.SyncOutlookFolders(1, sourceFolder, _newFolder, mirrorSyncID, _leftStoreGUID, settings)
-                    End If
-                Else
-                    If My.Forms.FormMain.UseIndexingThread Then
-                        _indexingWorker.AddToIndex(1, _newFolder, sourceFolder, mirrorSyncID, _leftStoreGUID, settings)
-                    Else
-                        FTOutlookFoldersSync.SyncOutlookFolders(1, _newFolder, sourceFolder, mirrorSyncID, _leftStoreGUID, settings)
-                    End If
-                End If
+                CopyToBackupFolder(sourceFolder, swap, settings)
             End If
 
         Catch errFolder As FTDiskSpaceException
