@@ -269,6 +269,11 @@ Namespace Forms
                                 If reload Then
                                     f._backupSettings = GetSchedule()
                                 End If
+                                ' The next tick follows at once and reads the reload flag from Tag.
+                                f.SyncTimer.Stop()
+                                f.SyncTimer.Tag = reload
+                                f.SyncTimer.Interval = 1
+                                f.SyncTimer.Start()
 
                                 'Next SyncDate
                                 If clearBackupSettings Then
@@ -402,7 +407,10 @@ Namespace Forms
                     ' An interval of 1 ms makes the next tick follow almost at once, recomputing
                     ' the schedule after this due backup.
                     SyncTimer.Interval = 1
-                    If Not IsBusy Then
+                    If IsBackupSuspended Then
+                        ' While suspended the due profiles stay queued and the skip is reported.
+                        BackupSkippedOnSuspend = True
+                    ElseIf Not IsBusy Then
                         StartSynchronization()
                     Else
                         ' The due profiles stay queued; only the start is skipped.

@@ -222,6 +222,7 @@ Namespace Forms
                                 ' RetryInterval = 5 gives 300000 ms. Values above 35791 minutes
                                 ' exceed the Integer range.
                                 ConTestTimer.Interval = 60000 * maxRetries
+                                ConTestTimer.Tag = GeneralSettings.Profiles.First(Function(p) p.Equals(settings))
                                 ConTestTimer.Start()
                             End If
 

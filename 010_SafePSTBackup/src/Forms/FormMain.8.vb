@@ -523,7 +523,10 @@ Namespace Forms
                 ConTestTimer.Stop()
                 If IsBusy Then Return
 
-                StartSynchronization()
+                ' ConTestTimer.Tag holds the scheduled profile whose start was put off.
+                If EnqueueBackupProfiles(EnqueueProfileType.ExactProfile, True, False, BackupRequestStatus.None, ConTestTimer.Tag) Then
+                    StartSynchronization()
+                End If
             Catch ex As Exception
                 FTLog.Error(ex)
             End Try
