@@ -33,7 +33,7 @@ Public Class BackupTests
         Return profile
     End Function
 
-    Friend Shared Function RunBackup(ByVal profile As FTProfile) As FTMainSync.FTSyncStatus
+    Friend Shared Function RunBackup(ByVal profile As FTProfile, Optional ByVal history As Boolean = False, Optional ByVal break As Boolean = False) As FTMainSync.FTSyncStatus
         Dim done As New ManualResetEvent(False)
         Dim result As FTMainSync.FTSyncStatus
         Dim sync As New FTMainSync()
@@ -41,7 +41,8 @@ Public Class BackupTests
                                           result = status
                                           done.Set()
                                       End Sub
-        sync.Synchronize(profile, False, profile, False, BackupRequestStatus.Empty)
+        sync.Synchronize(profile, False, profile, history, BackupRequestStatus.Empty)
+        If break Then sync.StopSynchronization()
         Dim waited As Stopwatch = Stopwatch.StartNew()
         ' The worker reports its end through the form's message loop on this thread.
         Do Until done.WaitOne(20) OrElse waited.Elapsed.TotalSeconds > 120
@@ -93,5 +94,80 @@ Public Class BackupTests
         PstTool("change", pst)
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
         Assert.Equal(Contents(pst), Contents(backup))
+    End Sub
+
+    <Fact>
+    Public Sub BreakStopsARunningBackup()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim pst As String = Path.Combine(folder, "Outlook.pst")
+        PstTool("create", pst, "Personal Folders")
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncStopped, RunBackup(NewProfile(folder, pst), break:=True))
+    End Sub
+
+    <Fact>
+    Public Sub EachHistoryBackupIsANewFullSetAndTheOldestPastTheCountLimitIsDropped()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim pst As String = Path.Combine(folder, "Outlook.pst")
+        PstTool("create", pst, "Personal Folders")
+        Dim profile As FTProfile = NewProfile(folder, pst)
+        profile.LimitBackupCount = New SafePSTMonitor.Common.SpbClient.Data.EnabledValue With {.Enabled = True, .Value = 2}
+
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile, history:=True))
+        Dim first As String = Directory.GetDirectories(Path.Combine(profile.DestinationPath, "History")).Single()
+        PstTool("change", pst)
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile, history:=True))
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile, history:=True))
+
+        Dim sets As String() = Directory.GetDirectories(Path.Combine(profile.DestinationPath, "History"))
+        Assert.Equal(2, sets.Length)
+        Assert.DoesNotContain(first, sets)
+        For Each backupSet In sets
+            Assert.Equal(Contents(pst), Contents(Path.Combine(backupSet, "Outlook.pst")))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The form's per-item routine runs a queued profile whose destination is missing or too small:
+    ''' a missing one starts the path checker on the profile, too little space is the required-space error.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AMissingDestinationStartsThePathCheckerAndTooLittleSpaceFailsTheStart(ByVal destinationExists As Boolean)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Dim pst As String = Path.Combine(folder, "Outlook.pst")
+        PstTool("create", pst, "Personal Folders")
+        NewProfile(folder, pst)
+        Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
+        Try
+            Dim form As New Forms.FormMain()
+            Dim profile As New FTProfile(form.GeneralSettings.GetSettings, False, "Work")
+            profile.DestinationPath = Path.Combine(folder, "backup")
+            profile.CreateDestinationPath = False
+            If destinationExists Then Directory.CreateDirectory(profile.DestinationPath)
+            profile.DestinationFolderRequiredSpace = Integer.MaxValue
+            form.EnqueueBackupProfiles(Forms.FormMain.EnqueueProfileType.ExactProfile, False, False, BackupRequestStatus.Empty, profile)
+
+            GetType(Forms.FormMain).GetMethod("StartNextSynchronization", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form, Nothing)
+            Dim waited As Stopwatch = Stopwatch.StartNew()
+            Do While form.IsBusy AndAlso waited.Elapsed.TotalSeconds < 60
+                System.Windows.Forms.Application.DoEvents()
+            Loop
+
+            If destinationExists Then
+                Assert.Equal(FTMainSync.FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace, form.SyncStatus)
+                Assert.False(form.PathChecker.Enabled)
+            Else
+                Assert.Equal(FTMainSync.FTSyncStatus.DestinationNotAvailable, form.SyncStatus)
+                Assert.True(form.PathChecker.Enabled)
+                Assert.Equal(profile, form.PathChecker.Tag)
+            End If
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
+        End Try
     End Sub
 End Class

@@ -1,4 +1,7 @@
 Imports System.Reflection
+Imports JaldaRel.Settings
+Imports SafePSTBackup.Synchronization
+Imports SafePSTMonitor.Common.Data
 Imports SafePSTMonitor.Common.SpbClient.Data
 Imports SafePSTMonitor.Common.SpbClient.Data.Enums
 
@@ -32,6 +35,94 @@ Public Class ScheduleTests
             Dim interval As Integer
             Dim due = CBool(Invoke(form, "GetNextBackupTime", New Object() {"Work", scheduling, now.AddDays(-2).AddSeconds(-30), nextScheduled, now, nextBackup, interval, False}))
             Assert.True(due)
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
+        End Try
+    End Sub
+
+    Private Shared Function Slot(ByVal type As ScheduleType, ByVal every As Integer) As Scheduling
+        Dim scheduling As New Scheduling With {.Type = type, .Every = every, .MonthDay = DateTime.Today.Day, .Days = DateTime.Today.DayOfWeek.ToString().ToUpperInvariant()}
+        scheduling.SetMonthlyTime(DateTime.Today)
+        Return scheduling
+    End Function
+
+    ''' <summary>
+    ''' Whether the profile is due, after its last scheduled run; nextBackup gets the next backup time.
+    ''' </summary>
+    Private Shared Function Due(ByVal form As Forms.FormMain, ByVal scheduling As Scheduling, ByVal lastRun As DateTime, ByRef nextBackup As DateTime) As Boolean
+        Dim args As Object() = {"Work", scheduling, lastRun, DateTime.MinValue, DateTime.Now, nextBackup, 0, False}
+        Dim result = CBool(Invoke(form, "GetNextBackupTime", args))
+        nextBackup = CDate(args(5))
+        Return result
+    End Function
+
+    Private Shared Function NewForm(ByVal config As String) As Forms.FormMain
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", config)
+        JaldaRel.Database.FTDbProvider.InitDB(Path.Combine(config, "SafePSTBackup.db"))
+        Return New Forms.FormMain()
+    End Function
+
+    <Fact>
+    Public Sub EachScheduleTypeGivesItsNextBackupTimeAndAMissedBackupIsCaughtUp()
+        Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Try
+            Dim form = NewForm(Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString()))
+            Dim nextBackup As DateTime
+
+            ' Every two hours: due two hours after the last run.
+            Dim hourly = Slot(ScheduleType.Hourly, 120)
+            Dim lastRun = DateTime.Now.AddMinutes(-1)
+            Assert.False(Due(form, hourly, lastRun, nextBackup))
+            Assert.Equal(lastRun.AddHours(2), nextBackup)
+            Assert.True(Due(form, hourly, DateTime.Now.AddHours(-3), nextBackup))
+
+            ' Daily, weekly and monthly at midnight, run today: next tomorrow, in a week, in a month.
+            Dim daily = Slot(ScheduleType.Daily, 1)
+            form.BackupSettings.Scheduling = daily
+            Assert.False(Due(form, daily, DateTime.Today, nextBackup))
+            Assert.Equal(DateTime.Today.AddDays(1), nextBackup)
+            Assert.False(Due(form, Slot(ScheduleType.Weekly, 1), DateTime.Today, nextBackup))
+            Assert.Equal(DateTime.Today.AddDays(7), nextBackup)
+            Assert.False(Due(form, Slot(ScheduleType.Monthly, 1), DateTime.Today, nextBackup))
+            Assert.Equal(DateTime.Today.AddMonths(1), nextBackup)
+
+            ' Last run yesterday: today's midnight backup was missed and is caught up, unless turned off.
+            Assert.True(Due(form, daily, DateTime.Today.AddDays(-1), nextBackup))
+            daily.AttemptBackupWhenMissed = False
+            Assert.False(Due(form, daily, DateTime.Today.AddDays(-1), nextBackup))
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A daily profile that never ran is due at once: the timer queues it and starts it, which the
+    ''' refused licence stops, or only marks it skipped while backups are suspended.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub TheTimerQueuesADueProfileAndStartsItUnlessSuspended(ByVal suspended As Boolean)
+        Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Try
+            Dim form = NewForm(Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString()))
+            Dim profile As New FTProfile(form.GeneralSettings.GetSettings, False, "Work")
+            profile.BackupType = BackupType.Daily
+            profile.Scheduling = Slot(ScheduleType.Daily, 1)
+            profile.DestinationPath = Path.GetTempPath()
+            form.NotActivated = True
+            form.IsBackupSuspended = suspended
+
+            GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
+
+            Assert.Equal("Work", form.BackupItemQueue.Single().Profile.Name)
+            Dim skipped = CBool(GetType(Forms.FormMain).GetField("BackupSkippedOnSuspend", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
+            Assert.Equal(suspended, skipped)
+            If suspended Then
+                Assert.NotEqual(FTMainSync.FTSyncStatus.SyncStartFailed, form.SyncStatus)
+            Else
+                Assert.Equal(FTMainSync.FTSyncStatus.SyncStartFailed, form.SyncStatus)
+            End If
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
         End Try

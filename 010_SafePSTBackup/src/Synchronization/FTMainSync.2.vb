@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.IO
 Imports JaldaRel.Database
 Imports JaldaRel.Helpers
 Imports JaldaRel.Log
@@ -86,6 +87,13 @@ Partial Public Class FTMainSync
             End Try
 
             CloseOutlook()
+            If _historySync AndAlso _syncStatus = FTSyncStatus.SyncComplete Then
+                Try
+                    DropOldHistorySets()
+                Catch ex As Exception
+                    FTLog.Error(ex)
+                End Try
+            End If
 
             If _syncStatus = FTSyncStatus.SyncComplete Or _syncStatus = FTSyncStatus.SyncCompleteSlowConnection Or _syncStatus = FTSyncStatus.NoFiles Or e.Cancel Then
                 FTDbProvider.SetSyncInformation(_syncInfoID, _scheduledSync, If(TypeOf _settings Is FTProfile, CType(_settings, FTProfile).Name, Nothing),
@@ -109,6 +117,31 @@ Partial Public Class FTMainSync
             Catch
             End Try
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A history backup goes into a new folder of its own under the destination's History folder,
+    ''' so each one is a new full set.
+    ''' </summary>
+    Private Function HistorySetPath() As String
+        Return Directory.CreateDirectory(Path.Combine(_settings.DestinationPath, "History", _syncStart.ToString("yyyyMMdd-HHmmss-fff"))).FullName
+    End Function
+
+    ''' <summary>
+    ''' Deletes the oldest history sets past the count limit, and those past the space limit (in
+    ''' GB) counted from the newest; the newest set always stays.
+    ''' </summary>
+    Private Sub DropOldHistorySets()
+        Dim sets = New DirectoryInfo(Path.Combine(_settings.DestinationPath, "History")).GetDirectories().OrderByDescending(Function(d) d.Name).ToList()
+        Dim used As Long = 0
+        For i = 0 To sets.Count - 1
+            used += sets(i).GetFiles("*", SearchOption.AllDirectories).Sum(Function(f) f.Length)
+            If i > 0 AndAlso ((_settings.LimitBackupCount.Enabled AndAlso i >= _settings.LimitBackupCount.Value) OrElse
+                              (_settings.LimitBackupSpace.Enabled AndAlso used > _settings.LimitBackupSpace.Value * 1073741824L)) Then
+                FTLog.Information("Deleting the old history backup " & sets(i).FullName)
+                sets(i).Delete(True)
+            End If
+        Next
     End Sub
 
 End Class

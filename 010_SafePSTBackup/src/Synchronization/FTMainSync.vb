@@ -401,7 +401,7 @@ Partial Public Class FTMainSync
             If Not SyncBackgroundWorker.CancellationPending Then 'Load all right stores
 
                 ' When cancellation is pending, loading is skipped and the dictionary stays empty.
-                _syncBeRdoStores = _storeHelper.LoadProfileStorages(_settings.DestinationPath, savePath, pstsToBackupList, _
+                _syncBeRdoStores = _storeHelper.LoadProfileStorages(rightPath, savePath, pstsToBackupList, _
                                                                     _settings.Default.FileNameFilters, True, _
                                                                     _settings.Default.SkipNonLocalPSTs, _
                                                                     _settings.UseShadowCopy, False, False)  'create new storages
@@ -529,7 +529,7 @@ Partial Public Class FTMainSync
 
             _syncBeRdoStores = New Dictionary(Of Guid, FTSyncBEStore)
 
-            LoadStores(_settings.DestinationPath)
+            LoadStores(If(_historySync, HistorySetPath(), _settings.DestinationPath))
 
             Dim beStoresCount As Integer = _syncBeRdoStores.Count
             FTLog.Debug(beStoresCount.ToString & " storages loaded")
