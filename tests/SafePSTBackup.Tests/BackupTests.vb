@@ -76,13 +76,16 @@ Public Class BackupTests
         Next
     End Sub
 
-    <Fact>
-    Public Sub ABackupCopiesTheStoresAndASecondRunFollowsTheChanges()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ABackupCopiesTheStoresAndASecondRunFollowsTheChanges(ByVal deleteDeleted As Boolean)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
         Directory.CreateDirectory(folder)
         Dim pst As String = Path.Combine(folder, "Outlook.pst")
         PstTool("create", pst, "Personal Folders")
         Dim profile As FTProfile = NewProfile(folder, pst)
+        profile.Default.DeleteDeletedItems = deleteDeleted
         Dim backup As String = Path.Combine(profile.DestinationPath, "Outlook.pst")
 
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
@@ -91,9 +94,11 @@ Public Class BackupTests
         FTDbProvider.GetSyncInformation(False, "Work", False, start, finish)
         Assert.True(finish >= start AndAlso finish > DateTime.MinValue)
 
+        Dim deleted = Contents(backup).Where(Function(x) x.EndsWith(": Order supplies") OrElse x.EndsWith(": Wi-Fi password is on the fridge")).ToList()
         PstTool("change", pst)
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
-        Assert.Equal(Contents(pst), Contents(backup))
+        ' Without deleting, the backup keeps the items deleted from the source.
+        Assert.Equal(Contents(pst).Concat(If(deleteDeleted, New List(Of String), deleted)).OrderBy(Function(x) x), Contents(backup).OrderBy(Function(x) x))
     End Sub
 
     <Fact>

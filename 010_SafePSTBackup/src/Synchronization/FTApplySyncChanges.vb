@@ -196,7 +196,8 @@ Namespace Synchronization
             If CancellationPending Then
                 Exit Sub
             End If
-            ProcessDeletes(_deletesLeftCollection, CollectionFromTypes.FromDestination, False)
+            ' Items deleted from the source leave the backup only when the settings say so.
+            If _settings.Default.DeleteDeletedItems Then ProcessDeletes(_deletesLeftCollection, CollectionFromTypes.FromDestination, False)
             If CancellationPending Then
                 Exit Sub
             End If
