@@ -715,6 +715,9 @@ namespace ServiceClient.ServiceClient
 				break;
 			}
 
+			// Mono's net.tcp channel factory leaves the transaction scope it opens as this pool
+			// thread's ambient transaction, which later database work on the thread would join.
+			System.Transactions.Transaction.Current = null;
 			e.Result = connectionParams;
 		}
 
