@@ -95,7 +95,23 @@ Namespace Forms
             GeneralSettings.Save()
         End Sub
 
+        ''' <summary>
+        ''' The client is made from the ServiceHost and ServicePort settings; without a host it
+        ''' stays unconnected. What the service asks is answered by the handlers below.
+        ''' </summary>
         Private Sub ConnectToService()
+            Client = New Global.ServiceClient.ServiceClient.ServiceClient(GeneralSettings.ServiceHost, GeneralSettings.ServicePort, Logger, False)
+            Client.ParentForm = Me
+            Client.StartBackupCallback = AddressOf StartBackup
+            Client.GetLogReportCallback = AddressOf GetLogReport
+            Client.GetClientStatusCallback = AddressOf GetStatus
+            Client.GetMonitorDataCallback = AddressOf GetMonitorData
+            Client.GetLogFileCallback = AddressOf GetLogFile
+            Client.ActivateClientCallback = AddressOf ActivateClient
+            Client.DeactivateClientCallback = AddressOf DeactivateClient
+            Client.GetSpbSettingsCallback = AddressOf GetSpbSettings
+            Client.SetSpbSettingsCallback = AddressOf SetSpbSettings
+            Client.Open(GetClientId(), GetInstanceName())
         End Sub
 
         ''' <summary>
@@ -125,7 +141,7 @@ Namespace Forms
         ''' from unreported logs before it is submitted, and pending logs are sent only after the
         ''' client instance.
         ''' </summary>
-        Private Sub ConnectedToService()
+        Private Sub ConnectedToService() Handles Client.Connected
             If NotActivated Then
                 Me.InvokeEx(Function(x)
                                 InitProductLicensing()
@@ -202,7 +218,23 @@ Namespace Forms
             End If
         End Function
 
+        ''' <summary>
+        ''' Sends the monitor data of one profile, or of all when none is given, with the files
+        ''' backed up and storage used (-1 when not known). After a backup (noEventReport False)
+        ''' the profile's status is sent too.
+        ''' </summary>
         Public Sub SendClientInfo(Optional ByVal profileToSend As FTProfile = Nothing, Optional ByVal noEventReport As Boolean = True, Optional ByVal filesBackedUp As Integer = -1, Optional ByVal storageUsed As Long = -1)
+            If Client Is Nothing OrElse Not Client.IsConnected Then Return
+            Dim monitorData As Dictionary(Of String, MonitorData) = GetMonitorData(If(profileToSend Is Nothing, GeneralSettings.Profiles.Select(Function(x) x.Name).ToList(), New List(Of String) From {profileToSend.Name}))
+            For Each data As MonitorData In monitorData.Values
+                data.PSTFilesBackedUp = filesBackedUp
+                data.BackupStorageUsed = storageUsed
+                LogSentMonitoringData(data)
+            Next
+            Client.SubmitClientInstance(Client.ClientId, monitorData)
+            If Not noEventReport Then
+                Client.SubmitClientStatus(Client.ClientId, monitorData.ToDictionary(Function(x) x.Key, Function(x) x.Value.ClientStatus))
+            End If
         End Sub
 
         Private Sub LogClientInstance(ByVal clientId As Guid, ByVal monitorData As Dictionary(Of String, MonitorData))
@@ -214,15 +246,69 @@ Namespace Forms
         End Sub
 
         Public Sub SendClientStatus(ByVal status As ClientStatus)
+            If Client IsNot Nothing Then Client.SubmitClientStatus(Client.ClientId, GeneralSettings.Profiles.ToDictionary(Function(x) x.Name, Function(x) status))
         End Sub
 
         Public Sub SendClientStatus(ByVal profileName As String, ByVal status As ClientStatus)
+            If Client IsNot Nothing Then Client.SubmitClientStatus(Client.ClientId, New Dictionary(Of String, ClientStatus) From {{profileName, status}})
         End Sub
 
+        ''' <summary>
+        ''' The run is kept as an unreported log of its profile, then every unreported log is sent.
+        ''' Sizes are in KiB, as in the monitor data.
+        ''' </summary>
         Public Sub SendLogReport(ByVal ftSyncStatus As FTMainSync.FTSyncStatus, ByVal ftSyncErrors As FTSyncErrors, ByRef settings As IFTSettings)
+            Dim report As New LogReport
+            report.ProfileName = CType(settings, FTProfile).Name
+            report.ReportTime = DateTime.Now
+            report.BackupSize = GetStorageUsed(ftSyncErrors.BackupFiles)
+            report.FilesTotal = ftSyncErrors.BackupFiles.Count
+            report.Duration = FTStatistics.SyncFinish - FTStatistics.SyncStart
+            report.NewItems = FTStatistics.Totals.NewItemsCount
+            report.ModifiedItems = FTStatistics.Totals.ChangedItemsCount
+            report.DeletedItems = FTStatistics.Totals.DeletedItemsCount
+            Select Case ftSyncStatus
+                Case FTMainSync.FTSyncStatus.SyncComplete
+                    report.BackupStatus = ClientStatus.BackupCompleted
+                Case FTMainSync.FTSyncStatus.SyncCompleteSlowConnection
+                    report.BackupStatus = ClientStatus.BackupCompletedViaSlowConnection
+                Case FTMainSync.FTSyncStatus.SyncStopped
+                    report.BackupStatus = ClientStatus.SyncBreaked
+                Case FTMainSync.FTSyncStatus.SyncStartFailed
+                    report.BackupStatus = ClientStatus.BackupStartFailed
+                Case FTMainSync.FTSyncStatus.DestinationNotAvailable
+                    report.BackupStatus = ClientStatus.DestinationNotAvailable
+                Case FTMainSync.FTSyncStatus.SourceNotAvailable
+                    report.BackupStatus = ClientStatus.SourceNotAvailable
+                Case FTMainSync.FTSyncStatus.NoFiles
+                    report.BackupStatus = ClientStatus.NoFiles
+                Case FTMainSync.FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace
+                    report.BackupStatus = ClientStatus.DestinationDriveRequiredSpace
+                Case FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionUserAbort, FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkipped,
+                     FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkippedAlways, FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkippedRetry,
+                     FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionTimeoutRetry
+                    report.BackupStatus = ClientStatus.BackupFailedInSlowConnection
+                Case Else
+                    report.BackupStatus = ClientStatus.BackupFailed
+            End Select
+            FTDbProvider.SetReport(report.ProfileName, report, False)
+            SendLogReportUnreported()
         End Sub
 
+        ''' <summary>
+        ''' Sends the unreported logs of all profiles and marks them reported.
+        ''' </summary>
         Public Sub SendLogReportUnreported()
+            If Client Is Nothing OrElse Not Client.IsConnected Then Return
+            Dim reportData As New Dictionary(Of String, List(Of LogReport))
+            Dim reportIDs As New List(Of Integer)
+            For Each profile As FTProfile In GeneralSettings.Profiles
+                FTDbProvider.GetUnreportedLogs(profile.Name, reportData, reportIDs)
+            Next
+            If reportIDs.Count = 0 Then Return
+            LogSentLogReports(reportData)
+            Client.SubmitLogReport(Client.ClientId, reportData)
+            FTDbProvider.SetReported(reportIDs)
         End Sub
 
         ''' <summary>
@@ -481,8 +567,28 @@ Namespace Forms
             Return Environment.MachineName & "\" & Environment.UserName
         End Function
 
+        ''' <summary>
+        ''' Names with no profile are left out. Storage used and files backed up are not known here
+        ''' and stay -1.
+        ''' </summary>
         Private Function GetMonitorData(ByVal profileNameList As List(Of String)) As Dictionary(Of String, MonitorData)
-            Return Nothing
+            Dim result As New Dictionary(Of String, MonitorData)
+            Dim status As Dictionary(Of String, ClientStatus) = GetStatus(profileNameList)
+            For Each profile As FTProfile In GeneralSettings.Profiles.Where(Function(p) status.ContainsKey(p.Name))
+                Dim hasValue As Boolean
+                Dim data As New MonitorData
+                data.InstanceName = GetInstanceName()
+                data.ProfileName = profile.Name
+                data.ClientStatus = status(profile.Name)
+                data.BackupLocation = profile.DestinationPath
+                data.BackupStorageUsed = -1
+                data.PSTFilesBackedUp = -1
+                data.LastBackupStart = FTDbProvider.GetLastBackupStartTime(profile.Name)
+                data.LastSuccessfulBackup = FTDbProvider.GetLastBackupFinishTime(profile.Name, False)
+                data.NextScheduledBackup = FTDbProvider.GetSyncSchedule(profile.Name, False, hasValue)
+                result.Add(profile.Name, data)
+            Next
+            Return result
         End Function
 
         ''' <summary>
