@@ -1149,7 +1149,7 @@ Public Class FormOutlookFolderList
     Private Sub AddFolderNode(ByRef StoreRoot As TreeNode)
         If TreeViewOutlookFolders.InvokeRequired Then
             ' Invoke runs on the UI thread and blocks the worker until the node is added.
-            Invoke(New AddFolderNodeDelegate(AddressOf AddFolderNode), StoreRoot)
+            TreeViewOutlookFolders.Invoke(New AddFolderNodeDelegate(AddressOf AddFolderNode), StoreRoot)
         Else
             TreeViewOutlookFolders.Nodes.Add(StoreRoot)
             Try
@@ -1163,7 +1163,7 @@ Public Class FormOutlookFolderList
 
     Private Sub SetTitle(ByVal title As String)
         If lblTitle.InvokeRequired Then
-            Invoke(New SetTitleDelegate(AddressOf SetTitle), title)
+            lblTitle.Invoke(New SetTitleDelegate(AddressOf SetTitle), title)
         Else
             lblTitle.Text = title
         End If
