@@ -419,7 +419,7 @@ Public Class FormOptions
             Exit Sub
         End If
         Dim item As ListViewItem = ListViewPst.SelectedItems(0)
-        Using folderList As New FormOutlookFolderList()
+        Using folderList As New FormOutlookFolderList() With {.ProfileName = If(TypeOf _backupSettings Is FTProfile, DirectCast(_backupSettings, FTProfile).Name, String.Empty)}
             folderList.Initialize(New FTStoreAgent.PstStore With {.Name = item.Text, .Path = CStr(item.Tag)},
                                   If(item.Checked, CheckState.Checked, CheckState.Unchecked))
             folderList.ShowDialog(Me)

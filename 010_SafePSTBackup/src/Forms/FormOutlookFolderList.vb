@@ -101,6 +101,11 @@ Public Class FormOutlookFolderList
         End Set
     End Property
 
+    ''' <summary>
+    ''' The profile whose skipped folders the list shows and saves: its backup reads them.
+    ''' </summary>
+    Public Property ProfileName As String = String.Empty
+
     Private _RemovePST As Boolean
     Public Property RemovePST() As Boolean
         Get
@@ -132,7 +137,7 @@ Public Class FormOutlookFolderList
         ' This overrides the separator set in the designer; FullPath joins node texts with it.
         TreeViewOutlookFolders.PathSeparator = Convert.ToString(ChrW(2))
 
-        Me.FilterManager = New FolderFilterManager(GetSettingsFolder())
+        Me.FilterManager = New FolderFilterManager(GetSettingsFolder(), ProfileName)
         ' Handlers declared with Handles attach when the WithEvents field is assigned. Creating
         ' the worker here therefore still wires DoWork and RunWorkerCompleted.
         FoldersLoader = New BackgroundWorker()

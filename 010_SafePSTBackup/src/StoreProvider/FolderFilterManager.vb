@@ -23,6 +23,19 @@ Namespace Global.JaldaRel.StoreProvider
             End If
         End Sub
 
+        ''' <summary>
+        ''' The filters of one profile: Filters is that profile's entry (added when missing), whose
+        ''' stores the backup of the profile reads; Save writes the whole file.
+        ''' </summary>
+        Public Sub New(ByVal settingsFolder As String, ByVal profileName As String)
+            Me.New(settingsFolder)
+            _all = Filters
+            If Not _all.Contains(profileName) Then _all.StoreFilters.Add(New StoreFilters With {.StorageID = profileName})
+            Filters = _all(profileName)
+        End Sub
+
+        Private _all As FilterCollection
+
         Public Property Filters As FilterCollection
 
         Public Sub DeleteFilter(ByVal storageID As String)
@@ -31,7 +44,7 @@ Namespace Global.JaldaRel.StoreProvider
 
         Public Sub Save()
             Using writer As New StreamWriter(_file)
-                Serializer.Serialize(writer, Filters)
+                Serializer.Serialize(writer, If(_all, Filters))
             End Using
         End Sub
 
