@@ -550,9 +550,7 @@ Partial Public Class FormMain
     Friend Sub RefreshStartBackupProfiles()
         ' The parent Click handler is detached when leaving single mode, so a click on the submenu
         ' parent does not also start a backup.
-        If StartBackupMenuItem.HasDropDownItems Then
-            RemoveHandler StartBackupMenuItem.Click, AddressOf StartBackupMenuItemClick
-        End If
+        RemoveHandler StartBackupMenuItem.Click, AddressOf StartBackupMenuItemClick
 
         StartBackupMenuItem.DropDownItems.Clear()
 
