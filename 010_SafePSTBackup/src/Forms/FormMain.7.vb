@@ -551,7 +551,7 @@ Namespace Forms
                     ' DelayWhenStartedWithWindows minutes (2 gives 120000 ms). Values above 35791
                     ' exceed the Integer range.
                     If param.Equals("/autostart") And firstInstance Then
-                        Thread.Sleep(60000 * GeneralSettings.Default.DelayWhenStartedWithWindows)
+                        Thread.Sleep(60000 * GeneralSettings.DelayWhenStartedWithWindows)
                         _autoStart = True
                         Continue For
                     End If
