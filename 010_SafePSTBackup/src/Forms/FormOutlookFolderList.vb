@@ -101,6 +101,11 @@ Public Class FormOutlookFolderList
         End Set
     End Property
 
+    ''' <summary>
+    ''' The profile whose skipped folders the list shows and saves: its backup reads them.
+    ''' </summary>
+    Public Property ProfileName As String = String.Empty
+
     Private _RemovePST As Boolean
     Public Property RemovePST() As Boolean
         Get
@@ -132,7 +137,7 @@ Public Class FormOutlookFolderList
         ' This overrides the separator set in the designer; FullPath joins node texts with it.
         TreeViewOutlookFolders.PathSeparator = Convert.ToString(ChrW(2))
 
-        Me.FilterManager = New FolderFilterManager(GetSettingsFolder())
+        Me.FilterManager = New FolderFilterManager(GetSettingsFolder(), ProfileName)
         ' Handlers declared with Handles attach when the WithEvents field is assigned. Creating
         ' the worker here therefore still wires DoWork and RunWorkerCompleted.
         FoldersLoader = New BackgroundWorker()
@@ -1149,7 +1154,7 @@ Public Class FormOutlookFolderList
     Private Sub AddFolderNode(ByRef StoreRoot As TreeNode)
         If TreeViewOutlookFolders.InvokeRequired Then
             ' Invoke runs on the UI thread and blocks the worker until the node is added.
-            Invoke(New AddFolderNodeDelegate(AddressOf AddFolderNode), StoreRoot)
+            TreeViewOutlookFolders.Invoke(New AddFolderNodeDelegate(AddressOf AddFolderNode), StoreRoot)
         Else
             TreeViewOutlookFolders.Nodes.Add(StoreRoot)
             Try
@@ -1163,7 +1168,7 @@ Public Class FormOutlookFolderList
 
     Private Sub SetTitle(ByVal title As String)
         If lblTitle.InvokeRequired Then
-            Invoke(New SetTitleDelegate(AddressOf SetTitle), title)
+            lblTitle.Invoke(New SetTitleDelegate(AddressOf SetTitle), title)
         Else
             lblTitle.Text = title
         End If
