@@ -28,6 +28,12 @@ Public Class FormMainTests
     ''' other code made may have read other settings), and the Run value, which every start
     ''' writes, is put back as it was.
     ''' </summary>
+    Shared Sub New()
+        ' Mono saves a registry write three seconds later on a timer; the test domain is unloaded
+        ' only after those have run.
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(sender, e) Threading.Thread.Sleep(3500)
+    End Sub
+
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _config)
         Global.SafePSTBackup.My.MyProject.Forms.FormMain = Nothing
