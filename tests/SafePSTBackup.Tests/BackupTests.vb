@@ -23,6 +23,7 @@ Public Class BackupTests
     ''' A profile "Work" backing up the given PST into folder\backup, with the database and log in folder.
     ''' </summary>
     Friend Shared Function NewProfile(ByVal folder As String, ByVal pst As String) As FTProfile
+        If Not JaldaRel.Helpers.RegistryHelper.OutlookFound Then PstTool("setup")
         FTDbProvider.InitDB(Path.Combine(folder, "SafePSTBackup.db"))
         FTLog.Configure(Path.Combine(folder, "Logs"), "SafePSTBackup_Free", 10, 5)
         Environment.SetEnvironmentVariable("REDEMPTION_STUB_PSTS", pst)
@@ -163,6 +164,8 @@ Public Class BackupTests
                 System.Windows.Forms.Application.DoEvents()
             Loop
 
+            ' The run's end re-arms the schedule timer; this form's timer must not go on ticking in later tests.
+            form.SyncTimer.Stop()
             If destinationExists Then
                 Assert.Equal(FTMainSync.FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace, form.SyncStatus)
                 Assert.False(form.PathChecker.Enabled)
@@ -170,6 +173,7 @@ Public Class BackupTests
                 Assert.Equal(FTMainSync.FTSyncStatus.DestinationNotAvailable, form.SyncStatus)
                 Assert.True(form.PathChecker.Enabled)
                 Assert.Equal(profile, form.PathChecker.Tag)
+                form.PathChecker.Stop()
             End If
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)

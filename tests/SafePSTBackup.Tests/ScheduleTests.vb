@@ -114,6 +114,8 @@ Public Class ScheduleTests
             form.IsBackupSuspended = suspended
 
             GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
+            ' The tick re-arms the timer; this form's timer must not go on ticking in later tests.
+            form.SyncTimer.Stop()
 
             Assert.Equal("Work", form.BackupItemQueue.Single().Profile.Name)
             Dim skipped = CBool(GetType(Forms.FormMain).GetField("BackupSkippedOnSuspend", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
