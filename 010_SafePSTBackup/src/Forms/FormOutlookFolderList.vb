@@ -1128,7 +1128,14 @@ Public Class FormOutlookFolderList
         Return True
     End Function
 
+    ''' <summary>
+    ''' The running main form, taken on the thread that opens this list; the worker uses it as its
+    ''' FormMain, since Visual Basic's default form instances are per thread.
+    ''' </summary>
+    Private ReadOnly _mainForm As FormMain = My.Forms.FormMain
+
     Private Sub FoldersLoader_DoWork(sender As Object, e As DoWorkEventArgs) Handles FoldersLoader.DoWork
+        My.Forms.m_FormMain = _mainForm
         Try
             e.Result = FillFolderListEx(True)
 
