@@ -18,6 +18,7 @@ Public Class MonitoringTests
 
     Private ReadOnly server As New Process()
     Private ReadOnly printed As New List(Of String)
+    Private form As Forms.FormMain
 
     ''' <summary>
     ''' Pumps the form's messages until the condition holds, for at most 30 seconds.
@@ -60,7 +61,7 @@ Public Class MonitoringTests
         Dim folder As String = Path.Combine(Path.GetTempPath(), "monitoring-" & Guid.NewGuid().ToString())
         FTDbProvider.InitDB(Path.Combine(folder, "SafePSTBackup.db"))
         FTLog.Configure(Path.Combine(folder, "Logs"), "SafePSTBackup_Free", 10, 5)
-        Dim form As New Forms.FormMain()
+        form = New Forms.FormMain()
         form.GeneralSettings.Reload(Path.Combine(folder, "Settings.config"))
         form.GeneralSettings.ServiceHost = "127.0.0.1"
         form.GeneralSettings.ServicePort = port
@@ -76,12 +77,16 @@ Public Class MonitoringTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' The client is left open: under Mono closing its channel waits out a one-minute timeout.
+        ' Its keep-alive timer is stopped, so it does not reconnect while later tests run.
+        If form IsNot Nothing AndAlso form.Client IsNot Nothing Then
+            CType(form.Client.GetType().GetField("_timer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form.Client), Timers.Timer).Stop()
+        End If
         If Not server.HasExited Then server.Kill()
     End Sub
 
     <Fact>
     Public Sub TheProgramIsSubscribedKeepsItsIdAndSubmitsItsInstance()
-        Dim form As Forms.FormMain = Connect()
+        Connect()
 
         Dim id As String = form.Client.ClientId.ToString()
         Assert.True(HasPrinted("client " & id & " subscribed"))
@@ -95,7 +100,7 @@ Public Class MonitoringTests
 
     <Fact>
     Public Sub ASubmittedStatusArrivesAtTheServer()
-        Dim form As Forms.FormMain = Connect()
+        Connect()
 
         form.SendClientStatus("Mail", ClientStatus.Removed)
         Assert.True(WaitUntil(Function() HasPrinted("  Mail: Removed")))
@@ -103,7 +108,7 @@ Public Class MonitoringTests
 
     <Fact>
     Public Sub AStartBackupFromTheServerIsQueuedButRefusedWhileNotActivated()
-        Dim form As Forms.FormMain = Connect()
+        Connect()
 
         server.StandardInput.WriteLine("start Mail")
         Assert.True(WaitUntil(Function() form.BackupItemQueue.Count > 0 AndAlso form.SyncStatus = FTMainSync.FTSyncStatus.SyncStartFailed))
