@@ -267,30 +267,7 @@ Namespace Forms
             report.NewItems = FTStatistics.Totals.NewItemsCount
             report.ModifiedItems = FTStatistics.Totals.ChangedItemsCount
             report.DeletedItems = FTStatistics.Totals.DeletedItemsCount
-            Select Case ftSyncStatus
-                Case FTMainSync.FTSyncStatus.SyncComplete
-                    report.BackupStatus = ClientStatus.BackupCompleted
-                Case FTMainSync.FTSyncStatus.SyncCompleteSlowConnection
-                    report.BackupStatus = ClientStatus.BackupCompletedViaSlowConnection
-                Case FTMainSync.FTSyncStatus.SyncStopped
-                    report.BackupStatus = ClientStatus.SyncBreaked
-                Case FTMainSync.FTSyncStatus.SyncStartFailed
-                    report.BackupStatus = ClientStatus.BackupStartFailed
-                Case FTMainSync.FTSyncStatus.DestinationNotAvailable
-                    report.BackupStatus = ClientStatus.DestinationNotAvailable
-                Case FTMainSync.FTSyncStatus.SourceNotAvailable
-                    report.BackupStatus = ClientStatus.SourceNotAvailable
-                Case FTMainSync.FTSyncStatus.NoFiles
-                    report.BackupStatus = ClientStatus.NoFiles
-                Case FTMainSync.FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace
-                    report.BackupStatus = ClientStatus.DestinationDriveRequiredSpace
-                Case FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionUserAbort, FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkipped,
-                     FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkippedAlways, FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionSkippedRetry,
-                     FTMainSync.FTSyncStatus.SyncStartFailedSlowConnectionTimeoutRetry
-                    report.BackupStatus = ClientStatus.BackupFailedInSlowConnection
-                Case Else
-                    report.BackupStatus = ClientStatus.BackupFailed
-            End Select
+            report.BackupStatus = ClientStatusOf(ftSyncStatus)
             FTDbProvider.SetReport(report.ProfileName, report, False)
             SendLogReportUnreported()
         End Sub

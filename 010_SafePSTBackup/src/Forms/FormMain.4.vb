@@ -102,37 +102,7 @@ Namespace Forms
                                     If FormSettings.DestinationAvailable = False Then
                                         result.Add(name, ClientStatus.DestinationNotAvailable)
                                     Else
-                                        Select Case statuscode
-                                            Case FTSyncStatus.DestinationNotAvailable
-                                                result.Add(name, ClientStatus.DestinationNotAvailable)
-                                            Case FTSyncStatus.NoFiles
-                                                result.Add(name, ClientStatus.NoFiles)
-                                            Case FTSyncStatus.SourceNotAvailable
-                                                result.Add(name, ClientStatus.SourceNotAvailable)
-                                            Case FTSyncStatus.SyncComplete
-                                                result.Add(name, ClientStatus.BackupCompleted)
-                                            Case FTSyncStatus.SyncFailed
-                                                result.Add(name, ClientStatus.BackupFailed)
-                                            Case FTSyncStatus.SyncStartFailed
-                                                result.Add(name, ClientStatus.BackupStartFailed)
-                                            Case FTSyncStatus.SyncStopped
-                                                result.Add(name, ClientStatus.SyncBreaked)
-                                            ' All slow-connection start failures collapse into one
-                                            ' status.
-                                            Case FTSyncStatus.SyncStartFailedSlowConnectionUserAbort, _
-                                            FTSyncStatus.SyncStartFailedSlowConnectionSkipped, _
-                                            FTSyncStatus.SyncStartFailedSlowConnectionSkippedAlways, _
-                                            FTSyncStatus.SyncStartFailedSlowConnectionSkippedRetry, _
-                                            FTSyncStatus.SyncStartFailedSlowConnectionTimeoutRetry
-                                                result.Add(name, ClientStatus.BackupFailedInSlowConnection)
-                                            Case FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace
-                                                result.Add(name, ClientStatus.DestinationDriveRequiredSpace)
-                                            Case FTSyncStatus.SyncCompleteSlowConnection
-                                                result.Add(name, ClientStatus.BackupCompletedViaSlowConnection)
-                                            Case Else
-                                                ' Unlisted statuses also count as failed.
-                                                result.Add(name, ClientStatus.BackupFailed)
-                                        End Select
+                                        result.Add(name, ClientStatusOf(statuscode))
                                     End If
                                 End If
                             End If
@@ -146,6 +116,43 @@ Namespace Forms
 
             Return result
 
+        End Function
+
+        ''' <summary>
+        ''' The status the monitoring server is told for a backup run that ended with status.
+        ''' </summary>
+        Private Shared Function ClientStatusOf(ByVal status As FTSyncStatus) As ClientStatus
+            Select Case status
+                Case FTSyncStatus.DestinationNotAvailable
+                    Return ClientStatus.DestinationNotAvailable
+                Case FTSyncStatus.NoFiles
+                    Return ClientStatus.NoFiles
+                Case FTSyncStatus.SourceNotAvailable
+                    Return ClientStatus.SourceNotAvailable
+                Case FTSyncStatus.SyncComplete
+                    Return ClientStatus.BackupCompleted
+                Case FTSyncStatus.SyncFailed
+                    Return ClientStatus.BackupFailed
+                Case FTSyncStatus.SyncStartFailed
+                    Return ClientStatus.BackupStartFailed
+                Case FTSyncStatus.SyncStopped
+                    Return ClientStatus.SyncBreaked
+                ' All slow-connection start failures collapse into one
+                ' status.
+                Case FTSyncStatus.SyncStartFailedSlowConnectionUserAbort, _
+                FTSyncStatus.SyncStartFailedSlowConnectionSkipped, _
+                FTSyncStatus.SyncStartFailedSlowConnectionSkippedAlways, _
+                FTSyncStatus.SyncStartFailedSlowConnectionSkippedRetry, _
+                FTSyncStatus.SyncStartFailedSlowConnectionTimeoutRetry
+                    Return ClientStatus.BackupFailedInSlowConnection
+                Case FTSyncStatus.SyncStartFailedDestinationFolderRequiredSpace
+                    Return ClientStatus.DestinationDriveRequiredSpace
+                Case FTSyncStatus.SyncCompleteSlowConnection
+                    Return ClientStatus.BackupCompletedViaSlowConnection
+                Case Else
+                    ' Unlisted statuses also count as failed.
+                    Return ClientStatus.BackupFailed
+            End Select
         End Function
 
         ''' <summary>
