@@ -20,6 +20,16 @@ Public Class BackupTests
     End Sub
 
     ''' <summary>
+    ''' A PST made by the Outlook stand-in's command in a new folder.
+    ''' </summary>
+    Friend Shared Function NewPst(ByVal folder As String) As String
+        Directory.CreateDirectory(folder)
+        Dim pst As String = Path.Combine(folder, "Outlook.pst")
+        PstTool("create", pst, "Personal Folders")
+        Return pst
+    End Function
+
+    ''' <summary>
     ''' A profile "Work" backing up the given PST into folder\backup, with the database and log in folder.
     ''' </summary>
     Friend Shared Function NewProfile(ByVal folder As String, ByVal pst As String) As FTProfile
@@ -82,9 +92,7 @@ Public Class BackupTests
     <InlineData(False)>
     Public Sub ABackupCopiesTheStoresAndASecondRunFollowsTheChanges(ByVal deleteDeleted As Boolean)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
-        Directory.CreateDirectory(folder)
-        Dim pst As String = Path.Combine(folder, "Outlook.pst")
-        PstTool("create", pst, "Personal Folders")
+        Dim pst As String = NewPst(folder)
         Dim profile As FTProfile = NewProfile(folder, pst)
         profile.Default.DeleteDeletedItems = deleteDeleted
         Dim backup As String = Path.Combine(profile.DestinationPath, "Outlook.pst")
@@ -105,18 +113,14 @@ Public Class BackupTests
     <Fact>
     Public Sub BreakStopsARunningBackup()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
-        Directory.CreateDirectory(folder)
-        Dim pst As String = Path.Combine(folder, "Outlook.pst")
-        PstTool("create", pst, "Personal Folders")
+        Dim pst As String = NewPst(folder)
         Assert.Equal(FTMainSync.FTSyncStatus.SyncStopped, RunBackup(NewProfile(folder, pst), break:=True))
     End Sub
 
     <Fact>
     Public Sub EachHistoryBackupIsANewFullSetAndTheOldestPastTheCountLimitIsDropped()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
-        Directory.CreateDirectory(folder)
-        Dim pst As String = Path.Combine(folder, "Outlook.pst")
-        PstTool("create", pst, "Personal Folders")
+        Dim pst As String = NewPst(folder)
         Dim profile As FTProfile = NewProfile(folder, pst)
         profile.LimitBackupCount = New SafePSTMonitor.Common.SpbClient.Data.EnabledValue With {.Enabled = True, .Value = 2}
 
@@ -143,9 +147,7 @@ Public Class BackupTests
     <InlineData(True)>
     Public Sub AMissingDestinationStartsThePathCheckerAndTooLittleSpaceFailsTheStart(ByVal destinationExists As Boolean)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
-        Directory.CreateDirectory(folder)
-        Dim pst As String = Path.Combine(folder, "Outlook.pst")
-        PstTool("create", pst, "Personal Folders")
+        Dim pst As String = NewPst(folder)
         NewProfile(folder, pst)
         Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)

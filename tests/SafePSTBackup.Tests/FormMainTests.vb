@@ -323,9 +323,7 @@ Public Class FormMainTests
 
     <Fact>
     Public Sub TheFolderListMarksTheFoldersTheProfileSkips()
-        Directory.CreateDirectory(_config)
-        Dim pst As String = Path.Combine(_config, "Outlook.pst")
-        BackupTests.PstTool("create", pst, "Personal Folders")
+        Dim pst As String = BackupTests.NewPst(_config)
         Environment.SetEnvironmentVariable("REDEMPTION_STUB_PSTS", pst)
         Dim form As Forms.FormMain = StartedForm("Work")
         ' Where the backup reads them: Filters(profile)(store).
