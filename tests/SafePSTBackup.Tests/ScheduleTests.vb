@@ -97,7 +97,8 @@ Public Class ScheduleTests
 
     ''' <summary>
     ''' A daily profile that never ran is due at once: the timer queues it and starts it, which the
-    ''' refused licence stops, or only marks it skipped while backups are suspended.
+    ''' refused licence stops, or only marks it skipped while backups are suspended. Either way the
+    ''' next tick waits for the schedule instead of following a millisecond later.
     ''' </summary>
     <Theory>
     <InlineData(False)>
@@ -120,11 +121,34 @@ Public Class ScheduleTests
             Assert.Equal("Work", form.BackupItemQueue.Single().Profile.Name)
             Dim skipped = CBool(GetType(Forms.FormMain).GetField("BackupSkippedOnSuspend", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
             Assert.Equal(suspended, skipped)
+            Assert.True(form.SyncTimer.Interval >= 5000)
             If suspended Then
                 Assert.NotEqual(FTMainSync.FTSyncStatus.SyncStartFailed, form.SyncStatus)
             Else
                 Assert.Equal(FTMainSync.FTSyncStatus.SyncStartFailed, form.SyncStatus)
             End If
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' With no daily profile nothing is scheduled: the tick leaves the timer at a valid interval.
+    ''' </summary>
+    <Fact>
+    Public Sub WithNothingScheduledTheTimerWaitsAValidInterval()
+        Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Try
+            Dim form = NewForm(Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString()))
+            Dim profile As New FTProfile(form.GeneralSettings.GetSettings, False, "Work")
+            profile.BackupType = BackupType.Backup
+            profile.DestinationPath = Path.GetTempPath()
+            form.SyncTimer.Interval = 1
+
+            GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
+            form.SyncTimer.Stop()
+
+            Assert.Equal(3600000, form.SyncTimer.Interval)
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
         End Try

@@ -423,10 +423,15 @@ Namespace Forms
                         ' The due profiles stay queued; only the start is skipped.
                         FTLog.Information(Texts.Errors.BackupSkipped)
                     End If
+                    ' A due backup that is skipped or refused waits for the schedule again, so
+                    ' the skip or the refusal is not repeated every millisecond.
+                    If IsBackupSuspended OrElse IsBusy OrElse NotActivated Then SyncTimer.Interval = syncTimerInterval
                 Else
                     NextSyncTime = backupScheduleTime
                     _backupSettings = backupProfile
-                    SyncTimer.Interval = syncTimerInterval
+                    ' With nothing scheduled (interval 0) the timer looks again in an hour, the
+                    ' longest wait it takes; SetTimer re-arms it when the settings change.
+                    SyncTimer.Interval = If(syncTimerInterval > 0, syncTimerInterval, 3600000)
                 End If
 
             Catch ex As Exception
