@@ -50,7 +50,11 @@ Namespace Global.JaldaRel.CustomUI
 
         Protected Overrides Sub OnClick(ByVal e As EventArgs)
             MyBase.OnClick(e)
-            If Not String.IsNullOrEmpty(_url) Then Process.Start(_url)
+            Try
+                If Not String.IsNullOrEmpty(_url) Then Process.Start(_url)
+            Catch ex As Exception
+
+            End Try
         End Sub
 
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
