@@ -230,7 +230,7 @@ Partial Public Class FormMain
         Catch ex As Exception
             FTLog.Error(ex)
             SetActivationError()
-            Application.Exit()
+            Close()
         Finally
             UpdateUserInterface()
         End Try
@@ -449,7 +449,10 @@ Partial Public Class FormMain
             If RegistryHelper.OutlookFound = False Then
                 FTLog.Error(Errors.NoOutlookOrNotDefault)
                 MessageBox.Show(Errors.NoOutlookOrNotDefaultMsgBox, Errors.NoOutlookOrNotDefaultMsgBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Application.Exit()
+                ' Closing the main form ends the program. Application.Exit would raise FormClosing
+                ' while it holds the list of open forms, and the End there waits for finalizers
+                ' of forms that need that list.
+                Close()
                 Exit Sub
             End If
 
@@ -464,7 +467,7 @@ Partial Public Class FormMain
             Catch ex As COMException
                 FTLog.Error(Errors.NoRedemption)
                 MessageBox.Show(Errors.NoRedemptionMsgBox, Errors.NoRedemptionMsgBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Application.Exit()
+                Close()
                 Exit Sub
             End Try
 
@@ -487,7 +490,7 @@ Partial Public Class FormMain
                 If NotActivated = False Then
                     ' Startup continues past a failed licensing check only when NotActivated was
                     ' set to True during it. Otherwise the app exits here.
-                    Application.Exit()
+                    Close()
                     Exit Sub
                 End If
             End If
