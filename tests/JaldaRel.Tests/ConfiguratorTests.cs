@@ -161,17 +161,20 @@ namespace JaldaRel.Tests
             Handler(form, "btnAdd_Click");
             OnDialog(message => Press(message, "Yes"));
             Handler(form, "btnClone_Click");
-            profiles.CurrentCell = profiles[0, 1];
+            profiles.CurrentCell = profiles[0, 0];
             OnDialog(message => Press(message, "Yes"));
             Handler(form, "btnRemove_Click");
+            // The parameters shown are now those of the profile selected in Work's place.
+            Parameter(Grid(form, "dgvParamList"), "DestinationPath").Value = "/backup/home";
 
-            Assert.Equal(new[] { "Work", "Laptop", "Work (1)" }, Settings(form).Profiles.Select(x => x.Name));
+            Assert.Equal(new[] { "Home", "Laptop", "Work (1)" }, Settings(form).Profiles.Select(x => x.Name));
             Assert.Equal(3, profiles.RowCount);
             OnDialog(message => Press(message, "OK"));
             Handler(form, "btnSave_Click");
 
             FTSettings loaded = Reload(path);
-            Assert.Equal(new[] { "Work", "Laptop", "Work (1)" }, loaded.Profiles.Select(x => x.Name));
+            Assert.Equal(new[] { "Home", "Laptop", "Work (1)" }, loaded.Profiles.Select(x => x.Name));
+            Assert.Equal("/backup/home", loaded.Profiles[0].DestinationPath);
             Assert.Equal("/backup/work", loaded.Profiles.Last().DestinationPath);
             Assert.False(loaded.Profiles.Last().Disabled);
         }
