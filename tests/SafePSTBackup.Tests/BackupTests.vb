@@ -22,10 +22,10 @@ Public Class BackupTests
     ''' <summary>
     ''' A PST made by the Outlook stand-in's command in a new folder.
     ''' </summary>
-    Friend Shared Function NewPst(ByVal folder As String) As String
+    Friend Shared Function NewPst(ByVal folder As String, Optional ByVal name As String = "Outlook") As String
         Directory.CreateDirectory(folder)
-        Dim pst As String = Path.Combine(folder, "Outlook.pst")
-        PstTool("create", pst, "Personal Folders")
+        Dim pst As String = Path.Combine(folder, name & ".pst")
+        PstTool("create", pst, name)
         Return pst
     End Function
 
@@ -108,6 +108,34 @@ Public Class BackupTests
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
         ' Without deleting, the backup keeps the items deleted from the source.
         Assert.Equal(Contents(pst).Concat(If(deleteDeleted, New List(Of String), deleted)).OrderBy(Function(x) x), Contents(backup).OrderBy(Function(x) x))
+    End Sub
+
+    ''' <summary>
+    ''' A profile of several PSTs, the changed one first, and one more PST before the second run.
+    ''' </summary>
+    <Fact>
+    Public Sub EachStoreIsBackedUpUnderTheSyncIDOfItsOwnPair()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
+        Dim psts As New List(Of String) From {NewPst(folder, "Mail"), NewPst(folder, "Archive")}
+        Dim profile As FTProfile = NewProfile(folder, String.Join(";", psts))
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
+
+        PstTool("change", psts(0))
+        psts.Add(NewPst(folder, "Extra"))
+        Environment.SetEnvironmentVariable("REDEMPTION_STUB_PSTS", String.Join(";", psts))
+        Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
+        For Each pst As String In psts
+            Assert.Equal(Contents(pst), Contents(Path.Combine(profile.DestinationPath, Path.GetFileName(pst))))
+            ' Its folders are filed under its own pair's sync ID alone.
+            Dim session As New RDOSessionClass()
+            Using connection = FTDbProvider.GetSqlConnection(), command = connection.CreateCommand()
+                connection.Open()
+                command.CommandText = "SELECT DISTINCT SyncID FROM tblFolders WHERE EntryID1 = @inbox"
+                command.Parameters.AddWithValue("@inbox", session.LogonPstStore(pst).GetDefaultFolder(rdoDefaultFolders.olFolderInbox).EntryID)
+                Assert.Equal({CLng(FTDbProvider.GetSyncID(FTDbProvider.GetStoreGUID(pst)))}, command.ExecuteReader().Cast(Of Data.IDataRecord)().Select(Function(x) x.GetInt64(0)))
+            End Using
+            session.Logoff()
+        Next
     End Sub
 
     <Fact>

@@ -17,8 +17,8 @@ Partial Public Class FTMainSync
     Private ReadOnly _mainForm As Forms.FormMain = My.Forms.FormMain
 
     ''' <summary>
-    ''' The backup run: prepares the destination and loads the store pairs, searches the changed
-    ''' stores for new, modified and deleted items, applies them to the backup stores and closes
+    ''' The backup run: prepares the destination and loads the store pairs, searches each changed
+    ''' store for new, modified and deleted items, applies them to its backup store and closes
     ''' the stores. The outcome is left in _syncStatus for RunWorkerCompleted.
     ''' </summary>
     Private Sub SyncBackgroundWorkerDoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs) Handles SyncBackgroundWorker.DoWork
@@ -55,16 +55,31 @@ Partial Public Class FTMainSync
                 FTOutlookFoldersSync.SetCollections(NewItemsLeftCollection, NewItemsRightCollection, NewPairsCollection,
                                                     ModifiedItemsLeftCollection, ModifiedItemsRightCollection,
                                                     DeletesLeftCollection, DeletesRightCollection)
-                Dim syncID As Long = OutlookSync.Sync(1, changedStores, _syncStatus, _settings)
-                If SyncBackgroundWorker.CancellationPending Then Exit Sub
-                If _syncStatus <> FTSyncStatus.SyncStarted AndAlso _syncStatus <> FTSyncStatus.SyncStartedSlowConnection Then Exit Sub
+                ' A sync ID is one store pair's (Sync returns the last pair's), so the pairs are searched
+                ' and applied one at a time, each from empty change lists. A failed apply fails the run
+                ' but does not keep the next pair from being applied.
+                Dim applied As FTSyncStatus = _syncStatus
+                For Each store In changedStores
+                    Dim pair As New Dictionary(Of Guid, FTSyncBEStore) From {{store.Key, store.Value}}
+                    NewItemsLeftCollection.Clear()
+                    NewItemsRightCollection.Clear()
+                    For Each changes As Collection In {NewPairsCollection, ModifiedItemsLeftCollection, ModifiedItemsRightCollection, DeletesLeftCollection, DeletesRightCollection}
+                        changes.Clear()
+                    Next
+                    Dim syncID As Long = OutlookSync.Sync(1, pair, _syncStatus, _settings)
+                    If SyncBackgroundWorker.CancellationPending Then Exit Sub
+                    If _syncStatus <> FTSyncStatus.SyncStarted AndAlso _syncStatus <> FTSyncStatus.SyncStartedSlowConnection Then Exit Sub
 
-                AppChange = New FTApplySyncChanges(_settings, NewItemsLeftCollection, NewItemsRightCollection, NewPairsCollection,
-                                                   ModifiedItemsLeftCollection, ModifiedItemsRightCollection,
-                                                   DeletesLeftCollection, DeletesRightCollection)
-                AppChange.Apply(1, syncID, OutlookSync.ItemsCount, changedStores, _syncStatus)
-                _syncStatus = AppChange.SyncStatus
-                If SyncBackgroundWorker.CancellationPending Then Exit Sub
+                    AppChange = New FTApplySyncChanges(_settings, NewItemsLeftCollection, NewItemsRightCollection, NewPairsCollection,
+                                                       ModifiedItemsLeftCollection, ModifiedItemsRightCollection,
+                                                       DeletesLeftCollection, DeletesRightCollection)
+                    AppChange.Apply(1, syncID, OutlookSync.ItemsCount, pair, applied)
+                    applied = AppChange.SyncStatus
+                    If SyncBackgroundWorker.CancellationPending Then Exit Sub
+                    ' Sync honours a stop request between stores.
+                    If ScheduledActions.ActionPending = FTScheduledAction.ActionStop Then Exit For
+                Next
+                _syncStatus = applied
             End If
 
             If _syncErrors.Failed > 0 Then
