@@ -94,7 +94,12 @@ Public Class BackupTests
         Dim folder As String = Path.Combine(Path.GetTempPath(), "backup-" & Guid.NewGuid().ToString())
         Dim pst As String = NewPst(folder)
         Dim profile As FTProfile = NewProfile(folder, pst)
-        profile.Default.DeleteDeletedItems = deleteDeleted
+        ' The options' "Delete from the backup the items deleted in Outlook", as its OK saves it.
+        Assert.Equal(1, FormMainTests.Drive(Sub() Call New Forms.FormOptions().ShowForm(profile.Default, profile, Nothing, True),
+            FormMainTests.[Step]("FormOptions", Sub(f)
+                                                    DirectCast(f, Forms.FormOptions).CheckBoxDeleteDeletedItems.Checked = deleteDeleted
+                                                    DirectCast(f, Forms.FormOptions).ButtonOK.PerformClick()
+                                                End Sub)))
         Dim backup As String = Path.Combine(profile.DestinationPath, "Outlook.pst")
 
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))

@@ -92,7 +92,7 @@ Public Class FormMainTests
         Return New ObjectModel.ReadOnlyCollection(Of String)(values)
     End Function
 
-    Private Shared Function [Step](ByVal window As String, ByVal action As Action(Of Form)) As Tuple(Of String, Action(Of Form))
+    Friend Shared Function [Step](ByVal window As String, ByVal action As Action(Of Form)) As Tuple(Of String, Action(Of Form))
         Return Tuple.Create(window, action)
     End Function
 
@@ -115,7 +115,7 @@ Public Class FormMainTests
     ''' and wait in it, so every step has a timer of its own. A window still open after 30 s is
     ''' closed. Returns how many steps ran; an error in a step is thrown when the action returns.
     ''' </summary>
-    Private Shared Function Drive(ByVal action As Action, ParamArray steps As Tuple(Of String, Action(Of Form))()) As Integer
+    Friend Shared Function Drive(ByVal action As Action, ParamArray steps As Tuple(Of String, Action(Of Form))()) As Integer
         Dim done As Integer = 0
         Dim failure As ExceptionDispatchInfo = Nothing
         Dim timers As New List(Of Timer)

@@ -234,7 +234,8 @@ Public Class FormOptions
 
     ''' <summary>
     ''' IFTSettings reads most of these values only; both the general settings and a profile are an
-    ''' FTSettingsBase, which sets them.
+    ''' FTSettingsBase, which sets them. The two delete boxes show the general settings' values, where
+    ''' the backup of every profile reads them.
     ''' </summary>
     Private Sub LoadBackupSettings()
         Try
@@ -243,8 +244,8 @@ Public Class FormOptions
             CheckBoxSavePassword.Checked = settings.PasswordMode = PasswordMode.Save
             CheckBoxSyncPrivateItems.Checked = settings.SyncPrivateItems
             CheckBoxSyncCustomForms.Checked = settings.SyncCustomForms
-            CheckBoxDeleteDeletedItems.Checked = settings.DeleteDeletedItems
-            CheckBoxDeleteDeletedFolders.Checked = settings.DeleteDeletedFolders
+            CheckBoxDeleteDeletedItems.Checked = _generalSettings.DeleteDeletedItems
+            CheckBoxDeleteDeletedFolders.Checked = _generalSettings.DeleteDeletedFolders
             NumericMonthsAll.Value = settings.SyncInLastMonths
             NumericMonthsMails.Value = settings.SyncInLastMonthsMails
             NumericMonthsCalendar.Value = settings.SyncInLastMonthsCalendar
@@ -267,8 +268,8 @@ Public Class FormOptions
         If settings.PasswordMode <> mode Then settings.PasswordMode = mode
         If settings.SyncPrivateItems <> CheckBoxSyncPrivateItems.Checked Then settings.SyncPrivateItems = CheckBoxSyncPrivateItems.Checked
         If settings.SyncCustomForms <> CheckBoxSyncCustomForms.Checked Then settings.SyncCustomForms = CheckBoxSyncCustomForms.Checked
-        If settings.DeleteDeletedItems <> CheckBoxDeleteDeletedItems.Checked Then settings.DeleteDeletedItems = CheckBoxDeleteDeletedItems.Checked
-        If settings.DeleteDeletedFolders <> CheckBoxDeleteDeletedFolders.Checked Then settings.DeleteDeletedFolders = CheckBoxDeleteDeletedFolders.Checked
+        If _generalSettings.DeleteDeletedItems <> CheckBoxDeleteDeletedItems.Checked Then _generalSettings.DeleteDeletedItems = CheckBoxDeleteDeletedItems.Checked
+        If _generalSettings.DeleteDeletedFolders <> CheckBoxDeleteDeletedFolders.Checked Then _generalSettings.DeleteDeletedFolders = CheckBoxDeleteDeletedFolders.Checked
         If settings.SyncInLastMonths <> NumericMonthsAll.Value Then settings.SyncInLastMonths = Convert.ToInt32(NumericMonthsAll.Value)
         If settings.SyncInLastMonthsMails <> NumericMonthsMails.Value Then settings.SyncInLastMonthsMails = Convert.ToInt32(NumericMonthsMails.Value)
         If settings.SyncInLastMonthsCalendar <> NumericMonthsCalendar.Value Then settings.SyncInLastMonthsCalendar = Convert.ToInt32(NumericMonthsCalendar.Value)
