@@ -15,6 +15,11 @@ Module ModuleMains
     ''' CallGarbageCollection forces a collection only when this is True.
     ''' </summary>
     Public NoGC As Boolean = False
+    ''' <summary>
+    ''' The backup's threads wait for pending finalizers one at a time: Mono wakes only one of the
+    ''' threads that wait at once, and the others only after some later collection.
+    ''' </summary>
+    Public ReadOnly FinalizersWait As New Object
     Public ThreadSleepTime = 10
 #End Region
 

@@ -533,8 +533,10 @@ Friend Module FTOutlookFoldersSync
                 ' Forces a collection so that COM wrappers dropped by this run are finalised now.
                 ' NoGC turns this off.
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -790,8 +792,10 @@ Friend Module FTOutlookFoldersSync
             mapiUtils = Nothing
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -865,8 +869,10 @@ Friend Module FTOutlookFoldersSync
             _formsCollection = Nothing
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -1170,8 +1176,10 @@ Friend Module FTOutlookFoldersSync
             tableItems.Clear()
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try

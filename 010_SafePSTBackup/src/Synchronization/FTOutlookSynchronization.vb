@@ -405,8 +405,10 @@ Partial Public Class FTOutlookSynchronization
 
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -488,8 +490,10 @@ Partial Public Class FTOutlookSynchronization
             ReleaseObj(fromFolder)
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -596,8 +600,10 @@ Partial Public Class FTOutlookSynchronization
             ReleaseObj(targetFolder)
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -934,8 +940,10 @@ Partial Public Class FTOutlookSynchronization
             ReleaseObj(folder)
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -1057,8 +1065,10 @@ Partial Public Class FTOutlookSynchronization
             fromFolder = Nothing
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
@@ -1191,8 +1201,10 @@ Partial Public Class FTOutlookSynchronization
             ReleaseObj(folder)
             Try
                 If Not NoGC Then
-                    GC.Collect()
-                    GC.WaitForPendingFinalizers()
+                    SyncLock FinalizersWait
+                        GC.Collect()
+                        GC.WaitForPendingFinalizers()
+                    End SyncLock
                 End If
             Catch
             End Try
