@@ -156,6 +156,7 @@ Partial Public Class FTMainSync
                              ByVal isHistorySync As Boolean,
                              ByVal requestStatus As BackupRequestStatus)
 
+        Dim startStatus As FTSyncStatus = FTSyncStatus.SyncStartFailed
         Try
             If backupProfile Is Nothing Then
                 Me._settings = _settings
@@ -209,7 +210,7 @@ Partial Public Class FTMainSync
             SyncBackgroundWorker.WorkerSupportsCancellation = True
 
             Try
-
+                startStatus = _syncStatus
                 SyncBackgroundWorker.RunWorkerAsync(Me._settings)
             Catch ex As Exception
                 FTLog.Error(ex)
@@ -220,8 +221,9 @@ Partial Public Class FTMainSync
         Finally
             ' Any status other than SyncStarted, whether from the version check or from an
             ' exception, is reported as SyncStartFailed through SyncComplete, with no connection
-            ' type or test results.
-            If _syncStatus <> FTSyncStatus.SyncStarted Then
+            ' type or test results. It is the status from before the worker started, which sets
+            ' its own as soon as it runs.
+            If startStatus <> FTSyncStatus.SyncStarted Then
                 _syncStatus = FTSyncStatus.SyncStartFailed
                 RaiseEvent SyncComplete(_syncStatus, _syncErrors, (isScheduledSync), Nothing, Nothing, _settings)
             End If
