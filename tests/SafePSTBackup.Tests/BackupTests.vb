@@ -15,6 +15,30 @@ Imports SafePSTMonitor.Common.Data
 ''' </summary>
 Public Class BackupTests
 
+    ''' <summary>
+    ''' A worker started after this on this thread reports its end through this thread's message
+    ''' loop, as on the program's one window thread. Mono's form context would hand it to the thread
+    ''' that made the process's first control, which need not be the thread a later test runs on.
+    ''' </summary>
+    Friend Shared Sub PostToThisThread()
+        System.Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+        SynchronizationContext.SetSynchronizationContext(New ThreadContext())
+    End Sub
+
+    Private Class ThreadContext
+        Inherits SynchronizationContext
+
+        Private ReadOnly _control As New System.Windows.Forms.Control()
+
+        Public Sub New()
+            _control.CreateControl()
+        End Sub
+
+        Public Overrides Sub Post(ByVal d As SendOrPostCallback, ByVal state As Object)
+            _control.BeginInvoke(d, state)
+        End Sub
+    End Class
+
     Friend Shared Sub PstTool(ParamArray args As String())
         Assert.Equal(0, AppDomain.CurrentDomain.ExecuteAssembly(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PstTool.exe"), args))
     End Sub
@@ -45,6 +69,7 @@ Public Class BackupTests
     End Function
 
     Friend Shared Function RunBackup(ByVal profile As FTProfile, Optional ByVal history As Boolean = False, Optional ByVal break As Boolean = False) As FTMainSync.FTSyncStatus
+        PostToThisThread()
         Dim done As New ManualResetEvent(False)
         Dim result As FTMainSync.FTSyncStatus
         Dim sync As New FTMainSync()
@@ -152,6 +177,7 @@ Public Class BackupTests
         Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", folder)
         Try
+            PostToThisThread()
             Dim form As New Forms.FormMain()
             Dim profile As New FTProfile(form.GeneralSettings.GetSettings, False, "Work")
             profile.DestinationPath = Path.Combine(folder, "backup")

@@ -60,6 +60,7 @@ Public Class FormMainTests
     ''' a folder of its own. The news download (to the web) and the CPU monitor are stopped.
     ''' </summary>
     Private Function StartedForm(ParamArray profiles As String()) As Forms.FormMain
+        BackupTests.PostToThisThread()
         If Not RegistryHelper.OutlookFound Then BackupTests.PstTool("setup")
         Dim settings As New FTSettings(ModuleMains.ProductShortname, False)
         For Each name As String In profiles

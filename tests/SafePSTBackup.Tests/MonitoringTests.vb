@@ -61,6 +61,7 @@ Public Class MonitoringTests
         Dim folder As String = Path.Combine(Path.GetTempPath(), "monitoring-" & Guid.NewGuid().ToString())
         FTDbProvider.InitDB(Path.Combine(folder, "SafePSTBackup.db"))
         FTLog.Configure(Path.Combine(folder, "Logs"), "SafePSTBackup_Free", 10, 5)
+        BackupTests.PostToThisThread()
         form = New Forms.FormMain()
         form.GeneralSettings.Reload(Path.Combine(folder, "Settings.config"))
         form.GeneralSettings.ServiceHost = "127.0.0.1"
