@@ -96,6 +96,15 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>
+    ''' One tick of the form's schedule timer. The tick re-arms the timer, which is stopped again so
+    ''' that this form's timer does not go on ticking in later tests.
+    ''' </summary>
+    Private Shared Sub Tick(ByVal form As Forms.FormMain)
+        GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
+        form.SyncTimer.Stop()
+    End Sub
+
+    ''' <summary>
     ''' A daily profile that never ran is due at once: the timer queues it and starts it, which the
     ''' refused licence stops, or only marks it skipped while backups are suspended. Either way the
     ''' next tick waits for the schedule instead of following a millisecond later.
@@ -114,9 +123,7 @@ Public Class ScheduleTests
             form.NotActivated = True
             form.IsBackupSuspended = suspended
 
-            GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
-            ' The tick re-arms the timer; this form's timer must not go on ticking in later tests.
-            form.SyncTimer.Stop()
+            Tick(form)
 
             Assert.Equal("Work", form.BackupItemQueue.Single().Profile.Name)
             Dim skipped = CBool(GetType(Forms.FormMain).GetField("BackupSkippedOnSuspend", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
@@ -145,8 +152,7 @@ Public Class ScheduleTests
             profile.DestinationPath = Path.GetTempPath()
             form.SyncTimer.Interval = 1
 
-            GetType(Forms.FormMain).GetMethod("SyncTimerTick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {Nothing, EventArgs.Empty})
-            form.SyncTimer.Stop()
+            Tick(form)
 
             Assert.Equal(3600000, form.SyncTimer.Interval)
         Finally
