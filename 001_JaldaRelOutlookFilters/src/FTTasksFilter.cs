@@ -33,17 +33,21 @@ namespace JaldaRel.OutlookFilters
         }
 
         /// <summary>
-        /// The fingerprint is built from the private, completed and category settings only. For
-        /// example, true, true, false gives "TrueTrueFalse".
+        /// The fingerprint is built from the private, completed, category and old-item settings. For
+        /// example, true, true, false with old-item exclusion off gives "TrueTrueFalse".
         /// </summary>
         private string ConstructHashString()
         {
             string result = String.Empty;
             try
             {
-                // ExcludeOldItems and ExcludedOldItemsMonthsCount are not part of this text, so
-                // changing only those leaves the fingerprint the same.
+                // ExcludeOldItems and ExcludedOldItemsMonthsCount are appended only while old-item
+                // exclusion is on, so changing either of them changes the fingerprint.
                 result = ExcludePrivate.ToString() + ExcludeCompleted.ToString() + ExcludeCategories.ToString();
+                if (ExcludeOldItems)
+                {
+                    result = result + ExcludeOldItems.ToString() + ExcludedOldItemsMonthsCount.ToString();
+                }
                 // Category names are appended only while category exclusion is on. Their order in
                 // the collection changes the fingerprint.
                 if (ExcludeCategories && ExcludedCategories.Count > 0)
