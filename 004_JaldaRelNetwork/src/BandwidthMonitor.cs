@@ -117,7 +117,7 @@ namespace JaldaRel.Network
                         // The instance name must match the performance counter's instance name,
                         // which is why GetCanonicalName swaps the characters the counter category
                         // cannot use.
-                        PerformanceCounter connBpsCounter = new PerformanceCounter("Network Interface", "Current Bandwidth", canonicalName);
+                        using PerformanceCounter connBpsCounter = new PerformanceCounter("Network Interface", "Current Bandwidth", canonicalName);
 
                         if (CancellationPending)
                         {
@@ -134,14 +134,14 @@ namespace JaldaRel.Network
                             return;
                         }
 
-                        PerformanceCounter bytesSentPerSecCounter = new PerformanceCounter("Network Interface", "Bytes Sent/sec", canonicalName);
+                        using PerformanceCounter bytesSentPerSecCounter = new PerformanceCounter("Network Interface", "Bytes Sent/sec", canonicalName);
 
                         if (CancellationPending)
                         {
                             e.Cancel = true;
                             return;
                         }
-                        PerformanceCounter bytesReceivedPerSecCounter = new PerformanceCounter("Network Interface", "Bytes Received/sec", canonicalName);
+                        using PerformanceCounter bytesReceivedPerSecCounter = new PerformanceCounter("Network Interface", "Bytes Received/sec", canonicalName);
 
                         if (CancellationPending)
                         {
@@ -151,7 +151,8 @@ namespace JaldaRel.Network
                         float bytesSentPerSecSum = 0;
                         float bytesReceivedPerSecSum = 0;
 
-                        // Takes 100 back-to-back readings of each counter. The first NextValue of
+                        // Takes 100 readings of each counter, a tenth of a second apart, so that a pass ends
+                        // within the 15 seconds ConnectionTests gives. The first NextValue of
                         // a rate counter returns 0.
                         for (int i = 0; i < 100; i++)
                         {
@@ -160,6 +161,7 @@ namespace JaldaRel.Network
                                 e.Cancel = true;
                                 return;
                             }
+                            Thread.Sleep(100);
                             bytesSentPerSecSum += bytesSentPerSecCounter.NextValue();
                             if (CancellationPending)
                             {
