@@ -193,19 +193,20 @@ namespace JaldaRel.Network
                 UInt32 ipv4Address = Ip2Int(parts[0]);
                 Int32 cidrPrefix = Convert.ToInt32(parts[1]);
 
-                // C# masks the shift count of a UInt32 to its low 5 bits, so a prefix of 32 shifts
-                // by 0 and gives a mask of 0, not all ones. For example, /24 gives a mask of
+                // C# masks the shift count of a UInt32 to its low 5 bits, so a prefix of 32 is
+                // given a mask of all ones directly. For example, /24 gives a mask of
                 // 0xFFFFFF00.
-                UInt32 ipv4Mask = ~(UInt32.MaxValue >> cidrPrefix);
+                UInt32 ipv4Mask = (cidrPrefix == 32) ? UInt32.MaxValue : ~(UInt32.MaxValue >> cidrPrefix);
                 UInt32 ipv4NetAddress = ipv4Address & ipv4Mask;
                 UInt32 ipv4BroadcastAddres = ipv4NetAddress + ~ipv4Mask;
                 UInt32 firstIpv4Address = 0;
                 UInt32 lastIpv4Address = 0;
 
 
-                // For /31 and /32, or when no host fits, both ends stay 0.0.0.0. Otherwise the
-                // range includes the network and broadcast addresses.
-                if (((cidrPrefix > 30) ? 0 : ipv4BroadcastAddres - ipv4NetAddress - 1) <= 0)
+                // When no host fits, both ends stay 0.0.0.0. Otherwise the range includes the
+                // network and broadcast addresses, which for /31 and /32 are the hosts themselves.
+                if (cidrPrefix != 31 && cidrPrefix != 32 &&
+                    ((cidrPrefix > 30) ? 0 : ipv4BroadcastAddres - ipv4NetAddress - 1) <= 0)
                 {
                     //IPv4 network is too small: no hosts possible.
                 }
