@@ -31,13 +31,13 @@ namespace JaldaRel.Network
 
             // Each watcher raises its event on a WMI thread, so the list is only replaced under
             // _lock.
-            _msNdisNotifyAdapterRemovalWatch = new ManagementEventWatcher(@"\\root\wmi", @"SELECT * FROM MSNdis_NotifyAdapterRemoval");
+            _msNdisNotifyAdapterRemovalWatch = new ManagementEventWatcher(@"root\wmi", @"SELECT * FROM MSNdis_NotifyAdapterRemoval");
             _msNdisNotifyAdapterRemovalWatch.EventArrived += MsNdisNotifyAdapterRemovalWatchEventArrived;
 
-            _msNdisStatusMediaDisconnectWatch = new ManagementEventWatcher(@"\\root\wmi", @"SELECT * FROM MSNdis_StatusMediaDisconnect");
+            _msNdisStatusMediaDisconnectWatch = new ManagementEventWatcher(@"root\wmi", @"SELECT * FROM MSNdis_StatusMediaDisconnect");
             _msNdisStatusMediaDisconnectWatch.EventArrived += MsNdisStatusMediaDisconnectWatchEventArrived;
 
-            _msNdisStatusMediaConnectWatch = new ManagementEventWatcher(@"\\root\wmi", @"SELECT * FROM MSNdis_StatusMediaConnect");
+            _msNdisStatusMediaConnectWatch = new ManagementEventWatcher(@"root\wmi", @"SELECT * FROM MSNdis_StatusMediaConnect");
             _msNdisStatusMediaConnectWatch.EventArrived += MsNdisStatusMediaConnectWatchEventArrived;
 
             _msNdisNotifyAdapterRemovalWatch.Start();
