@@ -84,8 +84,11 @@ namespace JaldaRel.Network
             }
             speed.CleanUp();
             TimeSpan copyDuration = speed.GetElapsedTime();
-            // If the copy failed, the elapsed time is the time up to the failure, and the rate is
-            // based on bytes that were never copied.
+            // A failed copy leaves no elapsed time and so no rate; the destination does not pass.
+            if (copyDuration.Ticks == 0)
+            {
+                return false;
+            }
             bytesPerSecond = testFileSize / copyDuration.TotalSeconds;
 
             Int64 secondsToBackup = (Int64) Math.Round(updateSize/(bytesPerSecond), 0);

@@ -121,12 +121,13 @@ namespace JaldaRel.Network
                 // The progress callback returns Cancel once CancelAsync is called, which stops the
                 // copy part way.
                 File.Copy(_testFile, _destinationTestFile, CopyOptions.None, ProgressRoutine, null);
-                // Not reached when the copy throws or is cancelled, so GetElapsedTime then keeps
-                // growing from _startTime.
+                // Not reached when the copy throws or is cancelled; the catch then clears
+                // _startTime so GetElapsedTime returns 0.
                 _copyDuration = DateTime.Now - _startTime;
             }
             catch (Exception)
             {
+                _startTime = DateTime.MinValue;
             }
 
             _busy = false;
