@@ -935,6 +935,7 @@ namespace ServiceClient.ServiceClient
 		/// </summary>
 		public void Dispose()
 		{
+			this._timer.Dispose();
 			this.Close();
 		}
 	}
