@@ -62,7 +62,7 @@ namespace JaldaRel.Configurator
 			{
 				return null;
 			}
-			// Strings are parsed; other values must already be boxed int or the cast throws.
+			// Strings are parsed; list values are kept as they are; other values must already be boxed int or the cast throws.
 			// Unparsable text gives null for int? but 0 for int, because TryParse zeroes x.
 			if (GetUnderlyingType == typeof(Int32))
 			{
@@ -76,6 +76,10 @@ namespace JaldaRel.Configurator
 				}
 				else
 				{
+					if (ListType && ValueType.IsInstanceOfType(value))
+					{
+						return value;
+					}
 					x = (int) value;
 				}
 				return x;
