@@ -35,8 +35,8 @@ namespace JaldaRel.SettingsEditor
         /// </summary>
         private int currentlySelectedParameterIndex = -1;
         /// <summary>
-        /// Same -1 sentinel for the profile grid. It is only updated when a different row becomes
-        /// current.
+        /// Same -1 sentinel for the profile grid. It is updated when a different row becomes
+        /// current and reset when the profile list is rebuilt.
         /// </summary>
         private int currentlySelectedProfileIndex = -1;
 
@@ -142,6 +142,7 @@ namespace JaldaRel.SettingsEditor
         {
             // ToList creates a new list object each time. Assigning a new DataSource is what
             // forces the grid to refresh.
+            currentlySelectedProfileIndex = -1;
             dgvProfileList.DataSource = settings.Profiles.ToList();
         }
 
@@ -452,7 +453,6 @@ namespace JaldaRel.SettingsEditor
                 LoadSettings();
                 // The row that is now selected may have the removed profile's index, so the
                 // parameter grid is filled for it anew.
-                currentlySelectedProfileIndex = -1;
                 dgvProfileList_SelectionChanged(dgvProfileList, e);
 
                 // With no profiles left there is nothing to show in profile view. Remove and Clone
