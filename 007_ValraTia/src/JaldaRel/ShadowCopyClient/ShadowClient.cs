@@ -95,7 +95,7 @@ namespace JaldaRel.ShadowCopyClient
                     FTLog.Debug($"Copying file from snapshot to Backup Root directory...");
                     var stopwatch = DateTime.Now;
                     // Copy errors are returned in lres rather than thrown, so a failed copy is
-                    // only logged and the method still returns the result.
+                    // logged and then raised as an exception.
                     var lres = Alphaleonis.Win32.Filesystem.File.Copy(result.CopiedFilePath, destinationFile, CopyOptions.None, null, null);
                     FTLog.Debug("Backup copied in " + (DateTime.Now - stopwatch));
 
@@ -106,6 +106,7 @@ namespace JaldaRel.ShadowCopyClient
                     else
                     {
                         FTLog.Debug($"Backup copy error {lres.ErrorCode}: {lres.ErrorMessage}");
+                        throw new Exception($"could not copy file from snapshot. Error {lres.ErrorCode}: {lres.ErrorMessage}");
                     }
                     
                 }
