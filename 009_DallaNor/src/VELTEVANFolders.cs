@@ -29,7 +29,8 @@ namespace DallaNor
         /// </summary>
         public VELTEVANFolder GetFirst()
         {
-            return (VELTEVANFolder)ChildObjects.AddReturn(new VELTEVANFolder(_currentObj.GetFirst()));
+            var first = _currentObj.GetFirst();
+            return first == null ? null : (VELTEVANFolder)ChildObjects.AddReturn(new VELTEVANFolder(first));
         }
 
         public VELTEVANFolder GetLast()
@@ -39,7 +40,8 @@ namespace DallaNor
 
         public VELTEVANFolder GetNext()
         {
-            return (VELTEVANFolder)ChildObjects.AddReturn(new VELTEVANFolder(_currentObj.GetNext()));
+            var next = _currentObj.GetNext();
+            return next == null ? null : (VELTEVANFolder)ChildObjects.AddReturn(new VELTEVANFolder(next));
         }
 
         public VELTEVANFolder GetPrevious()
