@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections;
+using System.Runtime.InteropServices;
 
 namespace DallaNor
 {
@@ -75,7 +76,19 @@ namespace DallaNor
         /// <summary>
         /// The session wrapper is not added to ChildObjects, so the caller disposes it.
         /// </summary>
-        public VELTEVANSession Session { get => new VELTEVANSession(_currentObj.Session); }
+        public VELTEVANSession Session
+        {
+            get
+            {
+                IntPtr unk = Marshal.GetIUnknownForObject(_currentObj.Session);
+                try {
+                    return new VELTEVANSession((Redemption.IRDOSession)Marshal.GetUniqueObjectForIUnknown(unk));
+                }
+                finally {
+                    Marshal.Release(unk);
+                }
+            }
+        }
         /// <summary>
         /// Each indexer access creates another tracked wrapper.
         /// </summary>

@@ -1,3 +1,4 @@
+using System;
 using System.Runtime.InteropServices;
 using Redemption;
 
@@ -20,7 +21,13 @@ namespace DallaNor
         {
             get
             {
-                return new VELTEVANSession((IRDOSession)_currentObj.Session);
+                IntPtr unk = Marshal.GetIUnknownForObject(_currentObj.Session);
+                try {
+                    return new VELTEVANSession((IRDOSession)Marshal.GetUniqueObjectForIUnknown(unk));
+                }
+                finally {
+                    Marshal.Release(unk);
+                }
             }
         }
 
