@@ -34,6 +34,7 @@ namespace JaldaRel.Tests
             Assert.Equal(new FTMailsFilter(true, true, 6, false, cats).GetFilterHash(), filters[0].GetFilterHash());
             Assert.NotEqual(new FTMailsFilter(true, true, 6, true, cats).GetFilterHash(), new FTMailsFilter(true, true, 6, true, null).GetFilterHash());
             Assert.NotEqual(new FTMailsFilter(true, true, 7, false, null).GetFilterHash(), filters[0].GetFilterHash());
+            Assert.NotEqual(new FTTasksFilter(true, true, 7, false, null, true).GetFilterHash(), filters[4].GetFilterHash());
         }
     }
 
@@ -83,6 +84,7 @@ namespace JaldaRel.Tests
                 Assert.True(ipRange.IsInRange(IPAddress.Parse("192.168.1.77")), range);
                 Assert.False(ipRange.IsInRange(IPAddress.Parse("192.168.2.1")), range);
             }
+            Assert.True(new IPRange("192.168.1.77/32").IsInRange(IPAddress.Parse("192.168.1.77")));
         }
 
         [Fact]
@@ -97,6 +99,7 @@ namespace JaldaRel.Tests
             Assert.True(tests.bytesPerSecond > 0);
             Assert.Empty(Directory.GetFiles(destination));
             Assert.False(tests.TestTransferSpeed(destination, 1024L * 1024 * 1024 * 1024, 0));
+            Assert.False(tests.TestTransferSpeed(Path.Combine(destination, "missing"), 1024, 60));
         }
     }
 
