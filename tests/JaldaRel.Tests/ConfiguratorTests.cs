@@ -31,9 +31,9 @@ namespace JaldaRel.Tests
             return path;
         }
 
-        private static FormSettingsEditor Open(string path)
+        private static FormSettingsEditor Open(string path, FormSettingsEditor form = null)
         {
-            var form = new FormSettingsEditor();
+            form = form ?? new FormSettingsEditor();
             typeof(FormSettingsEditor).GetMethod("LoadSettings", BindingFlags.NonPublic | BindingFlags.Instance, null, new[] { typeof(string) }, null)
                 .Invoke(form, new object[] { path });
             return form;
@@ -108,6 +108,14 @@ namespace JaldaRel.Tests
             Handler(form, "btnShowGlobalParams_Click");
             Assert.Equal(49, parameters.RowCount);
             Assert.Equal("ActivationCode", Parameter(parameters, "ActivationCode").Name);
+
+            // Another file opened in its place shows the parameters of its own first profile.
+            string other = SettingsFile();
+            FTSettings settings = Reload(other);
+            settings.Profiles.First().DestinationPath = "/backup/other";
+            settings.Save(other, settings.GetSettings);
+            Open(other, form);
+            Assert.Equal("/backup/other", Parameter(parameters, "DestinationPath").Value);
         }
 
         [Fact]
