@@ -18,33 +18,33 @@ namespace JaldaRel.SettingsEditor
                 // Column 2 is treated as the editable value and column 1 as the default; each
                 // bound row has its cells swapped to match the parameter type, keeping the
                 // existing values.
-                var dogc0 = dataGridView[2, e.RowIndex + i];
-                var dogc1 = dataGridView[1, e.RowIndex + i];
+                var valueCell = dataGridView[2, e.RowIndex + i];
+                var defaultCell = dataGridView[1, e.RowIndex + i];
                 // Bool rows show checkboxes in both columns.
                 if (pi.GetUnderlyingType == typeof(bool))
                 {
-                    dataGridView[2, e.RowIndex + i] = new DataGridViewCheckBoxCell() { Value = dogc0.Value };
-                    dataGridView[1, e.RowIndex + i] = new DataGridViewCheckBoxCell() { Value = dogc1.Value };
+                    dataGridView[2, e.RowIndex + i] = new DataGridViewCheckBoxCell() { Value = valueCell.Value };
+                    dataGridView[1, e.RowIndex + i] = new DataGridViewCheckBoxCell() { Value = defaultCell.Value };
                 }
                 else if (pi.GetUnderlyingType.BaseType == typeof(Enum))
                 {
                     // The dropdown lists every value of the current value's enum type, so the cell
                     // value must be non-null.
-                    dataGridView[2, e.RowIndex + i] = new DataGridViewComboBoxCell() { DataSource = Enum.GetValues(dogc0.Value.GetType()), Value = dogc0.Value };
-                    dataGridView[1, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = dogc1.Value };
+                    dataGridView[2, e.RowIndex + i] = new DataGridViewComboBoxCell() { DataSource = Enum.GetValues(valueCell.Value.GetType()), Value = valueCell.Value };
+                    dataGridView[1, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = defaultCell.Value };
                 }
                 else if (((pi.GetUnderlyingType == typeof(string)) || (pi.GetUnderlyingType == typeof(int))) && !pi.ListType)
                 {
-                    dataGridView[2, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = dogc0.Value };
-                    dataGridView[1, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = dogc1.Value };
+                    dataGridView[2, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = valueCell.Value };
+                    dataGridView[1, e.RowIndex + i] = new DataGridViewTextBoxCell() { Value = defaultCell.Value };
                 }
                 else
                 {
                     // Any type not handled above, including lists and complex types, gets a
-                    // button; CellClick opens the matching editor. dogc0.Value.GetType() requires
+                    // button; CellClick opens the matching editor. valueCell.Value.GetType() requires
                     // a non-null value here, as does the enum branch.
-                    dataGridView[2, e.RowIndex + i] = new DataGridViewButtonCell() { Value = dogc0.Value, ValueType = dogc0.Value.GetType(), UseColumnTextForButtonValue = true };
-                    dataGridView[1, e.RowIndex + i] = new DataGridViewButtonCell() { Value = dogc1.Value, ValueType = dogc1.Value.GetType(), UseColumnTextForButtonValue = true };
+                    dataGridView[2, e.RowIndex + i] = new DataGridViewButtonCell() { Value = valueCell.Value, ValueType = valueCell.Value.GetType(), UseColumnTextForButtonValue = true };
+                    dataGridView[1, e.RowIndex + i] = new DataGridViewButtonCell() { Value = defaultCell.Value, ValueType = defaultCell.Value.GetType(), UseColumnTextForButtonValue = true };
                 }
             }
         }
