@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Collections;
-using System.Runtime.InteropServices;
 
 namespace DallaNor
 {
@@ -80,13 +79,7 @@ namespace DallaNor
         {
             get
             {
-                IntPtr unk = Marshal.GetIUnknownForObject(_currentObj.Session);
-                try {
-                    return new VELTEVANSession((Redemption.IRDOSession)Marshal.GetUniqueObjectForIUnknown(unk));
-                }
-                finally {
-                    Marshal.Release(unk);
-                }
+                return new VELTEVANSession(_currentObj.Session);
             }
         }
         /// <summary>

@@ -1,11 +1,12 @@
+using System;
 using System.Runtime.InteropServices;
 using Redemption;
 
 namespace DallaNor
 {
     /// <summary>
-    /// The parameterless constructor creates a new session; the other adopts an existing one, which
-    /// Dispose still fully releases.
+    /// The parameterless constructor creates a new session; the other wraps an existing one through a
+    /// runtime wrapper of its own, which Dispose fully releases without releasing the caller's.
     /// </summary>
     public class VELTEVANSession : BaseVELTEVANObj
     {
@@ -18,7 +19,13 @@ namespace DallaNor
 
         public VELTEVANSession(IRDOSession session)
         {
-            _currentObj = session;
+            IntPtr unk = Marshal.GetIUnknownForObject(session);
+            try {
+                _currentObj = (IRDOSession)Marshal.GetUniqueObjectForIUnknown(unk);
+            }
+            finally {
+                Marshal.Release(unk);
+            }
         }
 
         public void Logon(object profileName, object password, object showDialog, object newSession, object parentWindowHandle, object noMail)

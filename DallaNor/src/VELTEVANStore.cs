@@ -1,4 +1,3 @@
-using System;
 using System.Runtime.InteropServices;
 using Redemption;
 
@@ -21,13 +20,7 @@ namespace DallaNor
         {
             get
             {
-                IntPtr unk = Marshal.GetIUnknownForObject(_currentObj.Session);
-                try {
-                    return new VELTEVANSession((IRDOSession)Marshal.GetUniqueObjectForIUnknown(unk));
-                }
-                finally {
-                    Marshal.Release(unk);
-                }
+                return new VELTEVANSession((IRDOSession)_currentObj.Session);
             }
         }
 
