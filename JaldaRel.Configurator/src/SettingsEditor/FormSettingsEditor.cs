@@ -451,9 +451,6 @@ namespace JaldaRel.SettingsEditor
                 int index = settings.GetSettings.Profiles.FindIndex(x => x.Name.Equals(((FTProfile)dgvProfileList.CurrentRow.DataBoundItem).Name, StringComparison.InvariantCultureIgnoreCase));
                 settings.GetSettings.Profiles.RemoveAt(index);
                 LoadSettings();
-                // The row that is now selected may have the removed profile's index, so the
-                // parameter grid is filled for it anew.
-                dgvProfileList_SelectionChanged(dgvProfileList, e);
 
                 // With no profiles left there is nothing to show in profile view. Remove and Clone
                 // are disabled, and the parameter grid is switched to globals.
