@@ -420,7 +420,7 @@ Public Class FTApplySyncChanges
                       Try
                         dataAdapter.Update(dataTable)
                       Catch ex As Exception
-                        FTLog.Error(String.Format(LanguageHelper.GetString("Errors", "DbErr1"), ex.Message))
+                        Throw New Exception(String.Format(LanguageHelper.GetString("Errors", "DbErr1"), ex.Message))
                       End Try
 
 
@@ -775,7 +775,7 @@ Public Class FTApplySyncChanges
                     Try
                       dataAdapter.Update(dataTable)
                     Catch ex As Exception
-                      FTLog.Error(String.Format(LanguageHelper.GetString("Errors", "DbErr1"), ex.Message))
+                      Throw New Exception(String.Format(LanguageHelper.GetString("Errors", "DbErr1"), ex.Message))
                     End Try
 
                     Try
@@ -1004,6 +1004,8 @@ Public Class FTApplySyncChanges
                       .Parameters.AddWithValue("@EntryID", tmpItem.DeletedItemEntryID)
                       .Parameters.AddWithValue("@FolderID", tmpItem.FolderID)
 
+                      tmpLeftItemID = -1
+                      tmpItemEntryID = ""
                       Using TmpSQLiteReader = command.ExecuteReader
                         With TmpSQLiteReader
                           If .Read() Then
@@ -1278,6 +1280,8 @@ Public Class FTApplySyncChanges
                         End If
                         .Parameters.AddWithValue("@EntryID", tmpItem.EntryID)
                         .Parameters.AddWithValue("@FolderID", tmpItem.FolderID)
+                        tmpLeftItemID = -1
+                        tmpLeftFolderEntryID = ""
                         Using TmpSQLiteReader = command.ExecuteReader
                           With TmpSQLiteReader
                             If .Read() Then
@@ -1292,7 +1296,7 @@ Public Class FTApplySyncChanges
                       Try
                         tmpRdoItem = currentStore.GetMessageFromID(tmpItem.EntryID)
                       Catch
-
+                        tmpRdoItem = Nothing
                       End Try
 
                       If CancellationPending Then
@@ -1302,7 +1306,7 @@ Public Class FTApplySyncChanges
                       Try
                         tmpNewRdoItem = currentStore2.GetMessageFromID(tmpLeftFolderEntryID)
                       Catch
-
+                        tmpNewRdoItem = Nothing
                       End Try
 
                       If CancellationPending Then

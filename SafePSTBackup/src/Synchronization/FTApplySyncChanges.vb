@@ -157,7 +157,8 @@ Namespace Synchronization
     ''' <summary>
     ''' The parameters shadow the fields of the same name, hence the Me. prefixes. Phases run in a
     ''' fixed order, and cancellation is checked between them, ending the call without an error.
-    ''' FTDiskSpaceException is rethrown to the caller; any other exception is only logged.
+    ''' FTDiskSpaceException is rethrown to the caller; any other exception is logged and fails the
+    ''' sync unless the destination was found unavailable.
     ''' </summary>
     Public Sub Apply(ByVal _syncDirection As Short, ByVal _syncID As Long, ByVal _mainCount As Long, ByRef _syncBeStores As Dictionary(Of Guid, FTSyncBEStore), ByRef _syncStatus As FTMainSync.FTSyncStatus)
 
@@ -1137,12 +1138,14 @@ Namespace Synchronization
                                             ' as it is.
                                             tmpRdoItemLeft = tmpRdoStoreRight.GetMessageFromID(tmpItem.EntryID, Reflection.Missing.Value)
                                         Catch
+                                            tmpRdoItemLeft = Nothing
                                         End Try
                                         If CancellationPending Then Exit Sub
 
                                         Try
                                             tmpRdoItemRight = tmpRdoStoreLeft.GetMessageFromID(ewsItemId, Reflection.Missing.Value)
                                         Catch
+                                            tmpRdoItemRight = Nothing
                                         End Try
 
                                         If CancellationPending Then Exit Sub
