@@ -485,6 +485,19 @@ Public Class FormHistory
 	End Sub
 
 	Private Sub ButtonOKClick(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonOK.Click
+		' Both limit boxes must hold a valid whole number before anything is saved; otherwise
+		' the dialog stays open with the invalid box focused.
+		Dim parsedLimit As Integer
+		If Not Integer.TryParse(Me.EditQuantity.Text, parsedLimit) Then
+			Me.EditQuantity.Focus()
+			Me.EditQuantity.SelectAll()
+			Return
+		End If
+		If Not Integer.TryParse(Me.EditSpace.Text, parsedLimit) Then
+			Me.EditSpace.Focus()
+			Me.EditSpace.SelectAll()
+			Return
+		End If
 		' Each save catches and logs its own errors, so a failure in one still lets the other run
 		' and the dialog still closes. Each may save the settings file separately.
 		SaveSchedulingSettings()
