@@ -54,11 +54,11 @@ Namespace Forms
             If write Then
                 scheduling.Every = CInt(length.TotalMinutes)
                 scheduling.Type = ScheduleType.Minutes
-                ' At 24 hours or more the schedule switches to whole days, taken from the hour
-                ' interval. Math.Round rounds halves to even, so 36 hours gives 2 days and 60
+                ' At 24 hours or more the schedule switches to whole days, taken from the schedule
+                ' length. Math.Round rounds halves to even, so 36 hours gives 2 days and 60
                 ' hours gives 2 days.
                 If length.TotalHours >= 24 Then
-                    Dim Days As Integer = CInt(Math.Round(interval / 24, 0))
+                    Dim Days As Integer = CInt(Math.Round(length.TotalHours / 24, 0))
                     scheduling.Type = ScheduleType.Days
                     scheduling.Every = Days
                     ' Only a day schedule with a legacy start time gets times: the old start time
