@@ -458,7 +458,7 @@ Partial Public Class FormMain
             ' the last sync was today. Otherwise the next run is the last sync's date plus every
             ' days at the slot time. For example, with every 3, a last sync on Monday and now on
             ' Tuesday, the next run is Thursday at the slot.
-            If (dateNow.Date - lastScheduledSyncStart.Date).Days >= BackupSettings.Scheduling.Every OrElse
+            If (dateNow.Date - lastScheduledSyncStart.Date).Days >= every OrElse
                                                    (dateNow.Date - lastScheduledSyncStart.Date).Days = 0 Then
                 ' A run is reported only while now is in the slot's hour and minute, and only if
                 ' the last sync did not start in that same minute of the same day. This stops a
@@ -501,7 +501,7 @@ Partial Public Class FormMain
 
             ' Math.Abs lets the saved time lie before or after today. The saved time is dropped
             ' when it is a whole interval or more away, or falls today.
-            If Math.Abs((dateNow.Date - possibleNextBackupTime.Date).Days) >= BackupSettings.Scheduling.Every OrElse
+            If Math.Abs((dateNow.Date - possibleNextBackupTime.Date).Days) >= every OrElse
                                                    Math.Abs((dateNow.Date - possibleNextBackupTime.Date).Days) = 0 Then
                 ResetScheduledTime(profileName, historyBackup)
                 nextScheduledBackupTime = DateTime.MinValue
