@@ -208,8 +208,9 @@ Namespace Forms
                         timerInterval = CalculateTimerIntervalBasedOnTimeLeft(DateDiff(DateInterval.Second, DateTime.Now, nextBackupTime))
                         ready = False
                     Else
-                        nextBackupTime = DateTime.ParseExact(dateNow.AddMonths(1).Year.ToString() & "-" & dateNow.AddMonths(1).Month.ToString() & "-" &
-                            monthDay.ToString() & " " & backupTimeOfDay.ToShortTimeString(),
+                        Dim nextMonthDay As New DateTime(dateNow.AddMonths(1).Year, dateNow.AddMonths(1).Month,
+                            Math.Min(monthDay, DateTime.DaysInMonth(dateNow.AddMonths(1).Year, dateNow.AddMonths(1).Month)))
+                        nextBackupTime = DateTime.ParseExact(nextMonthDay.ToShortDateString() & " " & backupTimeOfDay.ToShortTimeString(),
                             DateTimeFormatInfo.CurrentInfo.GetAllDateTimePatterns(), Nothing, DateTimeStyles.None)
                         timerInterval = CalculateTimerIntervalBasedOnTimeLeft(DateDiff(DateInterval.Second, DateTime.Now, nextBackupTime))
                         ready = False
@@ -223,7 +224,7 @@ Namespace Forms
                 ' With no previous run and no stored schedule, the first run is set for the next
                 ' whole hour (14:20 gives 15:00). The time is kept in nextScheduledBackupTime so
                 ' that later calls take the scheduled branch.
-                nextBackupTime = DateTime.Parse(dateNow.ToShortDateString() & " " & dateNow.AddHours(1).Hour.ToString() & ":00:00")
+                nextBackupTime = DateTime.Parse(dateNow.AddHours(1).ToShortDateString() & " " & dateNow.AddHours(1).Hour.ToString() & ":00:00")
                 timerInterval = CalculateTimerIntervalBasedOnTimeLeft(DateDiff(DateInterval.Second, DateTime.Now, nextBackupTime))
                 nextScheduledBackupTime = nextBackupTime
                 ready = False
@@ -261,8 +262,8 @@ Namespace Forms
             If weekStart.CompareTo(dateNow) <= 0 And dateNow.CompareTo(weekEnd) <= 0 Then
                 Return True
             Else
-                weekStart = DateAdd("d", 0 - lastScheduledSyncStart.AddDays(everyWeeks * 7).DayOfWeek, lastScheduledSyncStart.AddDays(everyWeeks * 7))
-                weekEnd = DateAdd("d", 6 - lastScheduledSyncStart.AddDays(everyWeeks * 7).DayOfWeek, lastScheduledSyncStart.AddDays(everyWeeks * 7))
+                weekStart = DateAdd("d", 0 - lastScheduledSyncStart.AddDays(everyWeeks * 7).DayOfWeek, lastScheduledSyncStart.AddDays(everyWeeks * 7)).Date
+                weekEnd = DateAdd("d", 6 - lastScheduledSyncStart.AddDays(everyWeeks * 7).DayOfWeek, lastScheduledSyncStart.AddDays(everyWeeks * 7)).Date.AddDays(1).AddTicks(-1)
                 If weekStart.CompareTo(dateNow) <= 0 And dateNow.CompareTo(weekEnd) <= 0 Then
                     Return True
                 Else
