@@ -137,7 +137,7 @@ Namespace Forms
 
                 If _trayIcon IsNot Nothing Then _trayIcon.SetIcon(0)
             ElseIf FormSettings.DestinationAvailable = False Then
-                If _trayIcon IsNot Nothing Then _trayIcon.SetIcon(0)
+                If _trayIcon IsNot Nothing Then _trayIcon.SetIcon(2)
                 StartBackupMenuItem.Enabled = True
                 BreakBackupMenuItem.Enabled = False
                 RemoveIconMenuItem.Enabled = True
