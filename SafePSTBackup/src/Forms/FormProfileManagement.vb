@@ -304,13 +304,13 @@ Public Class FormProfileManagement
         'remove profile
         If lvProfiles.SelectedItems.Count Then
             If DialogResult.Yes = MessageBox.Show(Me, Texts.FormProfileManagement.MessageProfileRemove, "Safe PST Backup", MessageBoxButtons.YesNo, MessageBoxIcon.Information) Then
-                ' The list position is used as the index into GetSettings.Profiles, so both lists
-                ' must stay in the same order.
+                ' The list position is used only for the list. The settings entry is the profile
+                ' held in the item's Tag.
                 Dim Index As Integer = lvProfiles.SelectedItems(0).Index
                 ' The name is read before removal because it is still needed for the status
                 ' report.
-                Dim ProfileName As String = generalSettings.GetSettings.Profiles(Index).Name
-                generalSettings.GetSettings.Profiles.RemoveAt(Index)
+                Dim ProfileName As String = CType(lvProfiles.SelectedItems(0).Tag, FTProfile).Profile.Name
+                generalSettings.GetSettings.Profiles.Remove(CType(lvProfiles.SelectedItems(0).Tag, FTProfile).Profile)
                 lvProfiles.Items.RemoveAt(Index)
                 generalSettings.Save("", Nothing)
                 ' The server is told about the removal only after the change has been saved.
@@ -329,8 +329,8 @@ Public Class FormProfileManagement
             Dim lvItem As ListViewItem = lvProfiles.SelectedItems(0)
             Dim index As Integer = lvItem.Index
             'change positions of current item and it's previous
-            generalSettings.GetSettings.Profiles.RemoveAt(index)
-            generalSettings.GetSettings.Profiles.Insert(index - 1, (CType(lvItem.Tag, FTProfile)).Profile)
+            generalSettings.GetSettings.Profiles.Remove((CType(lvItem.Tag, FTProfile)).Profile)
+            generalSettings.GetSettings.Profiles.Insert(generalSettings.GetSettings.Profiles.IndexOf(CType(lvProfiles.Items(index - 1).Tag, FTProfile).Profile), (CType(lvItem.Tag, FTProfile)).Profile)
             lvProfiles.Items.RemoveAt(index)
             lvProfiles.Items.Insert(index - 1, AddListViewItem(CType(lvItem.Tag, FTProfile))).Selected = True
             generalSettings.Save("", Nothing)
@@ -343,8 +343,8 @@ Public Class FormProfileManagement
             Dim lvItem As ListViewItem = lvProfiles.SelectedItems(0)
             Dim index As Integer = lvItem.Index
             'change positions of current item and it's next
-            generalSettings.GetSettings.Profiles.RemoveAt(index)
-            generalSettings.GetSettings.Profiles.Insert(index + 1, (CType(lvItem.Tag, FTProfile)).Profile)
+            generalSettings.GetSettings.Profiles.Remove((CType(lvItem.Tag, FTProfile)).Profile)
+            generalSettings.GetSettings.Profiles.Insert(generalSettings.GetSettings.Profiles.IndexOf(CType(lvProfiles.Items(index + 1).Tag, FTProfile).Profile) + 1, (CType(lvItem.Tag, FTProfile)).Profile)
             lvProfiles.Items.RemoveAt(index)
             lvProfiles.Items.Insert(index + 1, AddListViewItem(CType(lvItem.Tag, FTProfile))).Selected = True
             generalSettings.Save("", Nothing)
@@ -360,7 +360,7 @@ Public Class FormProfileManagement
         ' rectangle is 633 x 412, so the bottom and right edges stay visible.
         rect.Width -= 1
         rect.Height -= 1
-        e.Graphics.DrawRectangle(New Pen(SystemColors.ActiveBorder), rect)
+        e.Graphics.DrawRectangle(SystemPens.ActiveBorder, rect)
     End Sub
 
     Private Sub lvProfilesDoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles lvProfiles.DoubleClick
