@@ -121,7 +121,7 @@ Public Class ScheduledActions
         If ActionsPendingCount > 0 Then
             Dim itms As FTScheduledAction = ActionStack(ActionStack.Count - 1)
 
-            ActionStack.Remove(itms)
+            ActionStack.RemoveAt(ActionStack.Count - 1)
 
             Return itms
         Else
