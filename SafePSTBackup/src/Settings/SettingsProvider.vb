@@ -179,6 +179,7 @@ Namespace Settings
                     Next
                 End If
             Catch ex As Exception
+                FTLog.Error(ex.Message)
             End Try
 
             'Load default values
@@ -307,6 +308,10 @@ Namespace Settings
                 el = SettingsXML.CreateElement("MainSettings")
                 SettingsXML.SelectSingleNode(SETTINGSROOT).AppendChild(el)
             End Try
+            If el Is Nothing AndAlso Not SettingsXML.SelectSingleNode(SETTINGSROOT) Is Nothing Then
+                el = SettingsXML.CreateElement("MainSettings")
+                SettingsXML.SelectSingleNode(SETTINGSROOT).AppendChild(el)
+            End If
 
             Try
                 Dim ndExists As XmlNode
