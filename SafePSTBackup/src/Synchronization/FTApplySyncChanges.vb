@@ -216,6 +216,9 @@ Namespace Synchronization
             Throw
         Catch ex As Exception
             FTLog.Error(ex)
+            If SyncStatus <> FTMainSync.FTSyncStatus.DestinationNotAvailable Then
+                SyncStatus = FTMainSync.FTSyncStatus.SyncFailed
+            End If
         End Try
     End Sub
 
@@ -498,6 +501,8 @@ Namespace Synchronization
                                                 dbAdapter.Update(dtTable)
                                             Catch ex As Exception
                                                 FTLog.Error(String.Format(Errors.DbErr1, ex.Message), ex)
+                                                SyncStatus = FTMainSync.FTSyncStatus.SyncFailed
+                                                Exit Sub
                                             End Try
 
                                             Try
@@ -615,6 +620,8 @@ Namespace Synchronization
                     If tmpStore Is Nothing OrElse (_skipStores.Contains(tmpStore.SRCGuid) Or _skipStores.Contains(tmpStore.DESTGuid)) Then Continue For
 
                     Try
+                        ReleaseObj(tmpRdoFolder)
+                        tmpRdoFolder = Nothing
                         tmpRdoFolder = tmpRdoStoreLeft.GetFolderFromID(pairs.Key, Reflection.Missing.Value)
                     Catch ex As Exception
                         FTLog.Error(String.Format(Errors.ErrorRetrievingSourceFolder, ex.Message), ex)
@@ -666,7 +673,7 @@ Namespace Synchronization
                                         tmpMailItem.CopyTo(tmpRdoFolderRight)
                                     Catch ex2 As Exception
                                         itemsFailedToCopy += 1
-                                        FTLog.Error("[ApplyChanges] Failed to create new item.", exCopy)
+                                        FTLog.Error("[ApplyChanges] Failed to create new item.", ex2)
                                     Finally
                                         ReleaseObj(tmpMailItem)
                                     End Try
@@ -748,10 +755,14 @@ Namespace Synchronization
             ' Only the message is kept, and the caller sees a plain Exception.
             Throw New Exception(ex.Message)
         Finally
+            For Each cachedFolder As Redemption.RDOFolder In tmpFoldersDic.Values
+                If cachedFolder IsNot tmpRdoFolderRight Then ReleaseObj(cachedFolder)
+            Next
             ReleaseObj(tmpRdoFolderRight)
             ReleaseObj(tmpRdoItemLeft)
             ReleaseObj(tmpRdoItemRight)
             ReleaseObj(tmpRdoStoreDestFolder)
+            ReleaseObj(tmpRdoFolder)
 
             Try
                 If NoGC = False Then
@@ -846,6 +857,8 @@ Namespace Synchronization
                                             End If
                                             .Parameters.AddWithValue("@entryId", tmpDeletedItems.DeletedItemEntryID)
                                             .Parameters.AddWithValue("@folderId", tmpDeletedItems.FolderID)
+                                            cacheID = -1
+                                            ewsItemId = ""
                                             Using dbReader As System.Data.SQLite.SQLiteDataReader = command.ExecuteReader()
                                                 With dbReader
                                                     If dbReader.Read Then
@@ -917,6 +930,7 @@ Namespace Synchronization
                                                     FTLog.Error(ex)
                                                 End Try
 
+                                                ReleaseObj(tmpRdoMailItemDeleted)
                                                 tmpRdoMailItemDeleted = Nothing
                                             End If
 
@@ -1029,9 +1043,10 @@ Namespace Synchronization
         Dim tmpContact2 As String = ""
         Dim tmpSubject1 As String = ""
         Dim tmpSubject2 As String = ""
+        Dim tmpFoldersDic As Dictionary(Of String, Redemption.RDOFolder) = Nothing
         Try
 
-            Dim tmpFoldersDic As Dictionary(Of String, Redemption.RDOFolder), sqliteConnection As System.Data.SQLite.SQLiteConnection = FTDbProvider.GetSqlConnection
+            Dim sqliteConnection As System.Data.SQLite.SQLiteConnection = FTDbProvider.GetSqlConnection
             SyncLock FTDbProvider.dbLock
                 Using sqliteConnection
                     sqliteConnection.Open()
@@ -1047,6 +1062,7 @@ Namespace Synchronization
                             Dim tmpStore As FTSyncBEStore = Nothing
                             For Each tmpItem In modifiedItems
                                 Dim tmpSyncPair As FTFoldersPair = Nothing
+                                Dim itemUpdated As Boolean = False
                                 Try
                                     If tmpItem.Checked Then
 
@@ -1120,6 +1136,8 @@ Namespace Synchronization
                                             End If
                                             .Parameters.AddWithValue("@entryId", tmpItem.EntryID)
                                             .Parameters.AddWithValue("@folderId", tmpItem.FolderID)
+                                            cacheID = -1
+                                            ewsItemId = ""
 
                                             Using dbReader As System.Data.SQLite.SQLiteDataReader = command.ExecuteReader()
                                                 With dbReader
@@ -1240,11 +1258,14 @@ Namespace Synchronization
                                                 .Parameters.AddWithValue("@unRead", CInt(IIf(tmpRdoItemLeft.UnRead, 1, 0)))
                                                 .Parameters.AddWithValue("@id", cacheID)
                                                 .ExecuteNonQuery()
+                                                itemUpdated = True
                                             End With
                                         End If
                                     End If
 
                                     tmpRdoFolder = Nothing
+                                    ReleaseObj(tmpRdoItemLeft)
+                                    ReleaseObj(tmpRdoItemRight)
                                     tmpRdoItemLeft = Nothing
                                     tmpRdoItemRight = Nothing
 
@@ -1259,8 +1280,10 @@ Namespace Synchronization
                                     End If
 
                                     ' Changed-item statistics are keyed by the item's StoreGuid.
-                                    FTStatistics.Store(tmpStoreEntryId).ChangedItemsCount += 1
-                                    FTStatistics.Totals.ChangedItemsCount += 1
+                                    If itemUpdated Then
+                                        FTStatistics.Store(tmpStoreEntryId).ChangedItemsCount += 1
+                                        FTStatistics.Totals.ChangedItemsCount += 1
+                                    End If
                                 Catch ex As Exception
                                     ' This HRESULT is rethrown as FTDiskSpaceException, which the
                                     ' outer catch and Apply both let through, so the whole run
@@ -1323,6 +1346,11 @@ Namespace Synchronization
             ReleaseObj(tmpRdoItemLeft)
             ReleaseObj(tmpRdoItemRight)
             ReleaseObj(mapiUtils)
+            If tmpFoldersDic IsNot Nothing Then
+                For Each cachedFolder As Redemption.RDOFolder In tmpFoldersDic.Values
+                    ReleaseObj(cachedFolder)
+                Next
+            End If
 
             Try
                 If NoGC = False Then
