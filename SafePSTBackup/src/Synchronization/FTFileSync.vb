@@ -23,6 +23,7 @@ Namespace Synchronization
         Private _syncErrors As New FTSyncErrors
         Private _storeHelper As FTStoreAgent
         Private _scheduledSync As Boolean
+        Private _mainForm As Forms.FormMain
 
         Private WithEvents SyncBackgroundWorker As BackgroundWorker
 
@@ -99,6 +100,7 @@ Namespace Synchronization
             Try
                 Me._settings = _settings
                 Me._scheduledSync = isScheduledSync
+                _mainForm = My.Forms.FormMain
 
                 _syncStart = Date.Now
                 _syncStatus = FTSyncStatus.SyncStarted
@@ -205,6 +207,10 @@ Namespace Synchronization
                 ' This block runs on every Exit Sub above, so finish time, statistics, the run
                 ' record and CleanUp happen even after an early exit or cancellation.
                 _syncFinish = Date.Now
+                If SyncBackgroundWorker.CancellationPending Then
+                    e.Cancel = True
+                    _syncStatus = FTSyncStatus.SyncStopped
+                End If
                 Try
                     FTStatistics.SyncFinish = _syncFinish
                 Catch
@@ -358,8 +364,8 @@ Namespace Synchronization
                             If Not CreateDirs() Then
                                 _syncStatus = FTSyncStatus.DestinationNotAvailable
                             Else
-                                My.Forms.FormMain.ConfigureLocalLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
-                                My.Forms.FormMain.ConfigureServerLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
+                                _mainForm.ConfigureLocalLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
+                                _mainForm.ConfigureServerLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
 
                                 FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Default.TruncateLogsWhenExceed, Long), CType(_settings.Default.TruncateLogsTo, Long))
                                 FTLog.TruncateLogs(_settings.DestinationPath, CType(_settings.Default.TruncateLogsWhenExceed, Long), CType(_settings.Default.TruncateLogsTo, Long))
@@ -368,8 +374,8 @@ Namespace Synchronization
                         End If
                     End If
                 Else
-                    My.Forms.FormMain.ConfigureLocalLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
-                    My.Forms.FormMain.ConfigureServerLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
+                    _mainForm.ConfigureLocalLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
+                    _mainForm.ConfigureServerLog(_settings.TruncateLogsWhenExceed, _settings.TruncateLogsTo)
 
                     FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Default.TruncateLogsWhenExceed, Long), CType(_settings.Default.TruncateLogsTo, Long))
                     FTLog.TruncateLogs(_settings.DestinationPath, CType(_settings.Default.TruncateLogsWhenExceed, Long), CType(_settings.Default.TruncateLogsTo, Long))
@@ -383,6 +389,7 @@ Namespace Synchronization
                 ' The store agent shares this error object, so its counts feed the status checks
                 ' in the worker.
                 _syncErrors = New FTSyncErrors
+                If Not _storeHelper Is Nothing Then _storeHelper.Dispose()
                 _storeHelper = New FTStoreAgent(_settings, _syncErrors)
                 FTLog.ErrorCount = 0
                 ' IsBusy becomes True only once preparation succeeds, and it is cleared in
