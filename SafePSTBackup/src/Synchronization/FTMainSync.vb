@@ -709,6 +709,7 @@ Partial Public Class FTMainSync
                     If Not connectionSettings.RunConnectionTest Then 'test disabled
                         FTLog.Debug("Connection Test: Test disabled for this connection type.")
                         _syncStatus = FTSyncStatus.SyncStarted
+                        Exit Sub
                     Else
 
                         If connectionSettings.SkipBackup = SkipBackup.No Then 'if skipBackup no, no need to test
