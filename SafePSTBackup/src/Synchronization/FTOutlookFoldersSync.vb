@@ -692,6 +692,9 @@ Friend Module FTOutlookFoldersSync
                             Case "DateTime"
                                 If Not (CDate(columnsRight.GetValue(rowID)) = #1/1/4501#) Then Exit Select
                                 compareFlag = True
+                            Case "Date"
+                                If Not (CDate(columnsRight.GetValue(rowID)) = #1/1/4501#) Then Exit Select
+                                compareFlag = True
                             Case "Integer"
                                 If Not (CInt(columnsRight.GetValue(rowID)) = 0) Then Exit Select
                                 compareFlag = True
@@ -705,6 +708,9 @@ Friend Module FTOutlookFoldersSync
                                 If Not (columnsLeft.GetValue(rowID).ToString() = String.Empty) Then Exit Select
                                 compareFlag = True
                             Case "DateTime"
+                                If Not (CDate(columnsLeft.GetValue(rowID)) = #1/1/4501#) Then Exit Select
+                                compareFlag = True
+                            Case "Date"
                                 If Not (CDate(columnsLeft.GetValue(rowID)) = #1/1/4501#) Then Exit Select
                                 compareFlag = True
                             Case "Integer"
@@ -947,7 +953,7 @@ Friend Module FTOutlookFoldersSync
 
     ''' <summary>
     ''' Returns the tblFolders ID for this folder pair under syncID, creating the row if needed, and
-    ''' sets Active = 1 either way. On an error it logs and returns 0. Access is serialised on
+    ''' sets Active = 1 either way. On an error it logs and rethrows. Access is serialised on
     ''' FTDbProvider.dbLock, and the connection is disposed on exit.
     ''' </summary>
     Private Function UpdateTblFolder(ByVal entryIDLeft As String, ByVal entryIDRight As String, ByVal syncID As Long) As Integer
@@ -998,6 +1004,7 @@ Friend Module FTOutlookFoldersSync
             Return folderID
         Catch ex As Exception
             FTLog.Error(ex)
+            Throw
         End Try
     End Function
 
@@ -1981,6 +1988,7 @@ Friend Module FTOutlookFoldersSync
                             .FolderRightEntryID = folderRightEntryID
                             .Sensitivity = sensitivity
                             .Categories = categories
+                            .UnRead = unReadRight
                             .MessageClass = messageClassRight
                             .StoreGuid = storeGUID
                         End With
@@ -2057,6 +2065,7 @@ Friend Module FTOutlookFoldersSync
                             .FolderRightEntryID = folderRightEntryID
                             .Sensitivity = sensitivity
                             .Categories = categories
+                            .UnRead = unReadLeft
                             .MessageClass = messageClassLeft
                             .StoreGuid = storeGUID
                         End With
