@@ -172,7 +172,7 @@ Partial Public Class FTOutlookSynchronization
                             ' From the Right Folder we are able to delete items and subfolders that were deleted from the left folder
                             Dim dCounter As Integer
                             ' We are iterating from the right to left
-                            For dCounter = 1 To CType(.Folders.Count, Integer) Step 1
+                            For dCounter = CType(.Folders.Count, Integer) To 1 Step -1
                                 Try
                                     fromFolder = .Folders.Item(dCounter)
 
@@ -1003,7 +1003,7 @@ Partial Public Class FTOutlookSynchronization
 
             Dim lCounter As Integer
             ' We are iterating from left to right
-            For lCounter = 1 To CType(rightFolder.Folders.Count, Integer) Step 1
+            For lCounter = CType(rightFolder.Folders.Count, Integer) To 1 Step -1
 
                 Try
                     fromFolder = rightFolder.Folders.Item(lCounter)
@@ -1035,19 +1035,8 @@ Partial Public Class FTOutlookSynchronization
                         End Try
                     End If
 
-                    ' Sync deleted folder
-                    SyncDeletedFolder(fromFolder, beStore)
-
                     ' Fire event for the cancel procedure
                     If Me.CancellationPending Then Return
-
-                    ' Sync deleted folder children
-                    Try
-                        If fromFolder.Folders.Count > 0 Then
-                            SyncDeletedFolderChildren(fromFolder, beStore)
-                        End If
-                    Catch
-                    End Try
 
                 Catch ex As Exception
                     FTLog.Error(String.Format(Texts.Errors.SyncDeletedFolderFailed, ex.Message), ex)
@@ -1191,6 +1180,16 @@ Partial Public Class FTOutlookSynchronization
                 folder = store.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderOutbox)
                 If folder IsNot Nothing Then
                     _defaulFolderCollectionRight.Add(folder.EntryID, Redemption.rdoDefaultFolders.olFolderOutbox)
+                    folder = Nothing
+                End If
+            Catch
+            End Try
+
+            'Deleted Items
+            Try
+                folder = store.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderDeletedItems)
+                If folder IsNot Nothing Then
+                    _defaulFolderCollectionRight.Add(folder.EntryID, Redemption.rdoDefaultFolders.olFolderDeletedItems)
                     folder = Nothing
                 End If
             Catch
