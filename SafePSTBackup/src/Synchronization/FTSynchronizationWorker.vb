@@ -36,7 +36,7 @@ Public Class IndexingWorker
 #Region "Properties"
     Public ReadOnly Property IsRunning As Boolean
         Get
-            Return m_workerCompletedIndexing
+            Return Not m_workerCompletedIndexing
         End Get
     End Property
 
@@ -140,6 +140,8 @@ Public Class IndexingWorker
             Return
         Catch ex As Exception
             FTLog.Error(String.Format(Texts.Errors.IndexingCriticalFailure, ex.Message), ex)
+            RaiseEvent IndexingWorkerCompleted(ex)
+            Return
         End Try
         FTLog.Debug("Indexing Thread: All queue items have been processed. Quiting...")
 
