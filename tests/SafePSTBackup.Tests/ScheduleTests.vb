@@ -29,6 +29,12 @@ Public Class ScheduleTests
             Assert.Equal(2, scheduling.Every)
             Assert.Equal(0, form.GeneralSettings.SyncInterval)
 
+            ' An interval given in minutes alone converts too: 1440 minutes is every day.
+            form.GeneralSettings.SyncIntervalMinutes = 1440
+            Invoke(form, "ConvertScheduling", New Object() {})
+            Assert.Equal(ScheduleType.Daily, form.BackupSettings.Scheduling.Type)
+            Assert.Equal(1, form.BackupSettings.Scheduling.Every)
+
             ' Last run two days ago at 9:00: at 9:00 today the scheduler starts the backup.
             Dim now As New DateTime(2026, 3, 10, 9, 0, 30)
             Dim nextScheduled, nextBackup As DateTime
@@ -49,8 +55,9 @@ Public Class ScheduleTests
     ''' <summary>
     ''' Whether the profile is due, after its last scheduled run; nextBackup gets the next backup time.
     ''' </summary>
-    Private Shared Function Due(ByVal form As Forms.FormMain, ByVal scheduling As Scheduling, ByVal lastRun As DateTime, ByRef nextBackup As DateTime) As Boolean
-        Dim args As Object() = {"Work", scheduling, lastRun, DateTime.MinValue, DateTime.Now, nextBackup, 0, False}
+    Private Shared Function Due(ByVal form As Forms.FormMain, ByVal scheduling As Scheduling, ByVal lastRun As DateTime, ByRef nextBackup As DateTime,
+                                Optional ByVal scheduled As DateTime = Nothing, Optional ByVal now As DateTime = Nothing) As Boolean
+        Dim args As Object() = {"Work", scheduling, lastRun, scheduled, If(now = DateTime.MinValue, DateTime.Now, now), nextBackup, 0, False}
         Dim result = CBool(Invoke(form, "GetNextBackupTime", args))
         nextBackup = CDate(args(5))
         Return result
@@ -90,6 +97,26 @@ Public Class ScheduleTests
             Assert.True(Due(form, daily, DateTime.Today.AddDays(-1), nextBackup))
             daily.AttemptBackupWhenMissed = False
             Assert.False(Due(form, daily, DateTime.Today.AddDays(-1), nextBackup))
+
+            ' A profile's own day interval counts, not the main schedule's: every two days, run
+            ' yesterday, is next due tomorrow.
+            Assert.False(Due(form, Slot(ScheduleType.Daily, 2), DateTime.Today.AddDays(-1), nextBackup))
+            Assert.Equal(DateTime.Today.AddDays(1), nextBackup)
+
+            ' Monthly on the 31st at 8:00, its stored time passed today: next on the last day of April.
+            Dim monthly As New Scheduling With {.Type = ScheduleType.Monthly, .Every = 1, .MonthDay = 31}
+            monthly.SetMonthlyTime(New DateTime(2026, 3, 10, 8, 0, 0))
+            Due(form, monthly, DateTime.MinValue, nextBackup, New DateTime(2026, 3, 10, 8, 0, 0), New DateTime(2026, 3, 10, 9, 0, 30))
+            Assert.Equal(New DateTime(2026, 4, 30, 8, 0, 0), nextBackup)
+            ' First scheduled in the last hour of a day: at the next midnight.
+            Due(form, monthly, DateTime.MinValue, nextBackup, DateTime.MinValue, New DateTime(2026, 3, 10, 23, 30, 0))
+            Assert.Equal(New DateTime(2026, 3, 11), nextBackup)
+
+            ' Every two weeks on Sunday at 8:00, run on a Wednesday at 10:00: due on the Sunday
+            ' that starts the week two weeks on, at 8:00.
+            Dim weekly As New Scheduling With {.Type = ScheduleType.Weekly, .Every = 2, .Days = "SUNDAY", .AttemptBackupWhenMissed = False}
+            weekly.SetMonthlyTime(New DateTime(2026, 3, 4, 8, 0, 0))
+            Assert.True(Due(form, weekly, New DateTime(2026, 3, 4, 10, 0, 0), nextBackup, DateTime.MinValue, New DateTime(2026, 3, 15, 8, 0, 30)))
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
         End Try
