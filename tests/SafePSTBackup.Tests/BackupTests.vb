@@ -123,9 +123,22 @@ Public Class BackupTests
         Assert.Equal(1, FormMainTests.Drive(Sub() Call New Forms.FormOptions().ShowForm(profile.Default, profile, Nothing, True),
             FormMainTests.[Step]("FormOptions", Sub(f)
                                                     DirectCast(f, Forms.FormOptions).CheckBoxDeleteDeletedItems.Checked = deleteDeleted
+                                                    DirectCast(f, Forms.FormOptions).CheckBoxDeleteDeletedFolders.Checked = deleteDeleted
                                                     DirectCast(f, Forms.FormOptions).ButtonOK.PerformClick()
                                                 End Sub)))
         Dim backup As String = Path.Combine(profile.DestinationPath, "Outlook.pst")
+        ' Two sibling folders at the top and two in the Inbox, deleted from the source after the first run.
+        Dim oldFolders As Action(Of Boolean) = Sub(add)
+                                                   Dim session As New RDOSessionClass()
+                                                   Dim store As RDOStore = session.LogonPstStore(pst)
+                                                   For Each parent As RDOFolder In {store.IPMRootFolder, store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox)}
+                                                       For Each name As String In {"Old 1", "Old 2"}
+                                                           If add Then parent.Folders.Add(name) Else parent.Folders.Item(name).Delete()
+                                                       Next
+                                                   Next
+                                                   session.Logoff()
+                                               End Sub
+        oldFolders(True)
 
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
         Assert.Equal(Contents(pst), Contents(backup))
@@ -133,8 +146,9 @@ Public Class BackupTests
         FTDbProvider.GetSyncInformation(False, "Work", False, start, finish)
         Assert.True(finish >= start AndAlso finish > DateTime.MinValue)
 
-        Dim deleted = Contents(backup).Where(Function(x) x.EndsWith(": Order supplies") OrElse x.EndsWith(": Wi-Fi password is on the fridge")).ToList()
+        Dim deleted = Contents(backup).Where(Function(x) x.EndsWith(": Order supplies") OrElse x.EndsWith(": Wi-Fi password is on the fridge") OrElse x.Contains("\Old ")).ToList()
         PstTool("change", pst)
+        oldFolders(False)
         Assert.Equal(FTMainSync.FTSyncStatus.SyncComplete, RunBackup(profile))
         ' Without deleting, the backup keeps the items deleted from the source.
         Assert.Equal(Contents(pst).Concat(If(deleteDeleted, New List(Of String), deleted)).OrderBy(Function(x) x), Contents(backup).OrderBy(Function(x) x))

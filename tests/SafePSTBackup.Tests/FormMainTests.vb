@@ -277,6 +277,13 @@ Public Class FormMainTests
             Assert.Equal(1, ScheduledActions.ActionsPendingCount)
             ScheduledActions.AddAction(FTScheduledAction.ActionNothing)
             Assert.Equal(0, ScheduledActions.ActionsPendingCount)
+
+            ' An action queued again after another one runs in its own turn both times.
+            Dim actions As FTScheduledAction?() = {FTScheduledAction.ActionReloadConfig, FTScheduledAction.ActionStop, FTScheduledAction.ActionReloadConfig}
+            For Each action As FTScheduledAction? In actions
+                ScheduledActions.AddAction(action.Value)
+            Next
+            Assert.Equal(actions, actions.Select(Function(x) ScheduledActions.DeqeueItem()).ToArray())
         Finally
             Do While ScheduledActions.DeqeueItem() IsNot Nothing
             Loop
@@ -286,7 +293,9 @@ Public Class FormMainTests
 
     <Fact>
     Public Sub ProfileManagementAddsRemovesAndReordersProfilesAndSavesThem()
-        Dim form As Forms.FormMain = StartedForm("Work", "Home", "Travel")
+        ' The unnamed profile first is a template: the list leaves it out, and the next profile
+        ' added takes its place.
+        Dim form As Forms.FormMain = StartedForm("", "Work", "Home", "Travel")
         Dim archive As String = Path.Combine(_config, "Archive")
         Directory.CreateDirectory(archive)
         Dim manager As Forms.FormProfileManagement = Nothing
