@@ -360,7 +360,7 @@ Namespace Synchronization
                         _syncStatus = FTSyncStatus.DestinationNotAvailable
                         ' For these two error codes no creation is attempted and the status stays
                         ' DestinationNotAvailable.
-                        If Not (pathErrors = CType(4, PathHelper.PathErrors)) And Not (pathErrors = CType(1, PathHelper.PathErrors)) Then
+                        If Not (pathErrors = PathHelper.PathErrors.IllegalChars) And Not (pathErrors = PathHelper.PathErrors.ReservedName) Then
                             If Not CreateDirs() Then
                                 _syncStatus = FTSyncStatus.DestinationNotAvailable
                             Else
