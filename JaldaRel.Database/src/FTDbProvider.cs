@@ -701,16 +701,17 @@ namespace JaldaRel.Database
 
         /// <summary>
         /// If a caller passes a connection, this method opens it when needed and leaves it open;
-        /// the caller keeps ownership. Without one, a new connection is created here. Null hashes
-        /// are stored as empty strings.
+        /// the caller keeps ownership. Without one, a new connection is created here and closed at
+        /// the end. Null hashes are stored as empty strings.
         /// </summary>
         public static void UpdateFolderHash(int folderID, string hashLeft, string hashRight, SQLiteConnection sqliteConnection = null)
         {
+            SQLiteConnection ownConnection = null;
             try
             {
                 if (sqliteConnection == null)
                 {
-                    sqliteConnection = GetSqlConnection();
+                    sqliteConnection = ownConnection = GetSqlConnection();
                 }
                 // The open happens before dbLock is taken, unlike the other methods, which open
                 // inside the lock.
@@ -732,6 +733,10 @@ namespace JaldaRel.Database
             catch (Exception e)
             {
                 FTLog.Error(e);
+            }
+            finally
+            {
+                ownConnection?.Dispose();
             }
         }
 
@@ -1799,6 +1804,9 @@ namespace JaldaRel.Database
             {
                 return;
             }
+
+            // Kept without trailing backslashes, the form GetStoreHash looks up.
+            storePath = storePath.TrimEnd('\\');
 
             try
             {

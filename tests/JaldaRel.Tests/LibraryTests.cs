@@ -151,6 +151,10 @@ namespace JaldaRel.Tests
             Assert.True(FTDbProvider.SetStorePath(left, "/data/left.pst"));
             Assert.Equal("/data/left.pst", FTDbProvider.GetStorePath(left));
             Assert.Equal(left, FTDbProvider.GetStoreGUID("/data/left.pst"));
+
+            // A store hash kept for a path with a closing backslash is found again.
+            FTDbProvider.SetStoreHash(@"C:\data\", "AB12", "Work");
+            Assert.Equal("AB12", FTDbProvider.GetStoreHash(@"C:\data\", "Work"));
         }
 
         [Fact]
