@@ -167,6 +167,38 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>
+    ''' With no daily profile the general daily schedule queues a backup of the general settings; a
+    ''' general history backup due with no profile's does not keep the daily profile from its turn.
+    ''' </summary>
+    <Fact>
+    Public Sub TheGeneralSchedulesAreRunBesideTheProfiles()
+        Dim previous As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Try
+            Dim form = NewForm(Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString()))
+            form.GeneralSettings.BackupType = BackupType.Daily
+            form.GeneralSettings.Scheduling = Slot(ScheduleType.Daily, 1)
+            form.NotActivated = True
+
+            Tick(form)
+            Assert.Null(form.BackupItemQueue.Single().Profile)
+
+            form = NewForm(Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString()))
+            form.GeneralSettings.EnableHistoryBackup = True
+            form.GeneralSettings.HistoryScheduling = Slot(ScheduleType.Daily, 1)
+            form.NotActivated = True
+            Dim profile As New FTProfile(form.GeneralSettings.GetSettings, False, "Work")
+            profile.EnableHistoryBackup = False
+            profile.BackupType = BackupType.Daily
+            profile.Scheduling = Slot(ScheduleType.Daily, 1)
+            profile.DestinationPath = Path.GetTempPath()
+            Tick(form)
+            Assert.Equal("Work", form.BackupItemQueue.Single().Profile.Name)
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", previous)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' With no daily profile nothing is scheduled: the tick leaves the timer at a valid interval.
     ''' </summary>
     <Fact>

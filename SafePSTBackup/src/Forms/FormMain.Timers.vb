@@ -360,7 +360,8 @@ Namespace Forms
                     ' SyncTimer.Tag carries a reload request for a single tick. CBool of Nothing
                     ' is False, and the Tag is cleared in Finally.
                     Dim returnedHistoryBackup = GetNextBackupTime(CBool(SyncTimer.Tag), GeneralSettings.HistoryScheduling, GeneralSettings.EnableHistoryBackup, GeneralSettings.Profiles, historyBackupProfileList, historyBackupProfile, tmpDate, historyBackupScheduleTime, historyBackupSyncTimerInterval, NextTimeChanged, True)
-                    If returnedHistoryBackup Then
+                    ' With only the general history schedule due, no list is made.
+                    If returnedHistoryBackup AndAlso historyBackupProfileList IsNot Nothing Then
                         For Each p In historyBackupProfileList
                             ' This skips the profile held in BackupSettings while the starter
                             ' thread is alive, so the profile in progress is not queued a second
@@ -397,6 +398,12 @@ Namespace Forms
 
                     If result Then
                         For Each p In backupProfileList
+                            ' The general schedule's Nothing entry queues a backup of the general
+                            ' settings.
+                            If p Is Nothing Then
+                                EnqueueBackupProfiles(EnqueueProfileType.Undefined, True, False, BackupRequestStatus.None)
+                                Continue For
+                            End If
                             If CType(BackupSettings, FTProfile).Name.Equals(p.Name) AndAlso _syncStarterThread IsNot Nothing AndAlso _syncStarterThread.IsAlive Then
                                 Continue For
                             End If
