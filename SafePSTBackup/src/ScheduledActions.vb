@@ -106,10 +106,12 @@ Public Class ScheduledActions
     End Sub
 
     ''' <summary>
-    ''' Runs the action without dequeuing it and without setting CommandPending.
+    ''' Runs the action when it is next and nothing else runs, taking it off the queue, without
+    ''' setting CommandPending.
     ''' </summary>
     Public Shared Sub DoIfEquals(ByVal actionToDo As FTScheduledAction)
-        If GetCurrentAction.Equals(actionToDo) Then
+        If GetCurrentAction.Equals(actionToDo) AndAlso Not CommandPending Then
+            DeqeueItem()
             DoAction(actionToDo)
         End If
     End Sub

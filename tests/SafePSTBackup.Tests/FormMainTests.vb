@@ -262,6 +262,10 @@ Public Class FormMainTests
             Assert.True(ScheduledActions.CommandPending)
             Assert.Equal(FTScheduledAction.ActionStart, ScheduledActions.ActionPending)
 
+            ' A reload asked for while it runs leaves it running.
+            ScheduledActions.DoIfEquals(FTScheduledAction.ActionReloadConfig)
+            Assert.Equal(FTScheduledAction.ActionStart, ScheduledActions.ActionPending)
+
             ' A reload waits for it, and runs when the backup ends.
             ScheduledActions.AddAction(FTScheduledAction.ActionReloadConfig)
             ScheduledActions.DoCurrentAction()
