@@ -574,7 +574,8 @@ Partial Public Class FTOutlookSynchronization
             Catch
             End Try
 
-            'folder is not maped in our database. so we need to create it.
+            'folder is not maped in our database. The root has no folder to create: it is backed up
+            'to the destination's root.
             If _newFolder Is Nothing Then
                 ' A stored mapping whose destination folder can no longer be opened is removed,
                 ' and the folder is not synced this run. On the next run there is no mapping, so
@@ -584,6 +585,7 @@ Partial Public Class FTOutlookSynchronization
                     FTDbProvider.RemoveFolderMetadata(targetFolderLeftEntryId, _leftStoreGUID, _rightStoreGUID, _syncID, swap)
                     Return
                 Else
+                    _newFolder = targetStore.IPMRootFolder
                     FTDbProvider.AddFoldersMetadata(sourceFolder.EntryID, _newFolder.EntryID, _leftStoreGUID, _rightStoreGUID, _syncID, swap)
                 End If
             End If
