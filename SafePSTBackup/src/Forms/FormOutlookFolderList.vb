@@ -222,8 +222,11 @@ Public Class FormOutlookFolderList
 
             Dim MyAgent As New FTStoreAgent(passwordAlways, LoginUI, True, "")
 
-            TreeViewOutlookFolders.Nodes.Clear()
-            TreeViewOutlookFolders.CheckBoxes = True
+            ' The worker runs this, so the tree is changed on the thread that owns it.
+            Me.InvokeEx(Function(x)
+                            TreeViewOutlookFolders.Nodes.Clear()
+                            TreeViewOutlookFolders.CheckBoxes = True
+                        End Function)
 
             ' The store is opened inside the Using, so the FileTimeLock is disposed on every exit,
             ' including the throw below.
