@@ -197,9 +197,10 @@ namespace JaldaRel.Configurator
         {
             EnabledValue ev = new EnabledValue();
 
-            // int.Parse throws FormatException on non-numeric text and NullReferenceException when
-            // the cell is empty; nothing here catches either.
-            ev.Value = int.Parse(cell.Value.ToString());
+            // Non-numeric text and an empty cell give 0, as they do for a plain int parameter.
+            int value;
+            int.TryParse(Convert.ToString(cell.Value), out value);
+            ev.Value = value;
             ev.Enabled = parent.IsValueEnabled();
             parameterInfo.Value = ev;
 
